@@ -1,0 +1,7 @@
+''' <summary>
+''' Contract for editor controls that can show empty values.
+''' </summary>
+Public Interface IWelnonexEditorControl
+    Property Text() As String
+    Property PokazacNull() As Boolean
+End Interface
