@@ -204,6 +204,8 @@ Public Class FiltrPola
             If OpisFiltru.EndsWith(" oraz ") Then
                 OpisFiltru = OpisFiltru.Substring(0, OpisFiltru.Length - 6)
             End If
+            ' Rows whose bounds are all empty describe nothing, as JestFiltr notes.
+            If OpisFiltru = nzw & ": " Then OpisFiltru = ""
 
         End Get
     End Property
@@ -226,22 +228,22 @@ Public Class FiltrPola
             ' (f >= B AND f <= B)" once the leading OR is removed.
             For Each w In tb.Rows
                 If CBool(w("wylacz")) = False Then
-                    Filtr = Filtr & " OR ("
                     od.Text = "" : do_.Text = ""
                     If Not TypeOf w("wod") Is DBNull Then od.Text = w("wod")
                     If Not TypeOf w("wdo") Is DBNull Then do_.Text = w("wdo")
 
-                    Filtr = Filtr & filtr_od_do(od, do_)
+                    If filtr_od_do(od, do_) > "" Then Filtr = Filtr & " OR (" & filtr_od_do(od, do_)
                 End If
             Next
+            ' Several included rows are bracketed together, so the excluded rows apply to all of them.
+            If Filtr.LastIndexOf(" OR (") > 0 Then Filtr = " OR (" & Filtr.Substring(4) & ")"
             For Each w In tb.Rows
                 If CBool(w("wylacz")) Then
-                    Filtr = Filtr & " AND NOT ("
                     od.Text = "" : do_.Text = ""
                     If Not TypeOf w("wod") Is DBNull Then od.Text = w("wod")
                     If Not TypeOf w("wdo") Is DBNull Then do_.Text = w("wdo")
 
-                    Filtr = Filtr & filtr_od_do(od, do_)
+                    If filtr_od_do(od, do_) > "" Then Filtr = Filtr & " AND NOT (" & filtr_od_do(od, do_)
                 End If
             Next
             ' The text can only begin with " OR" or " AND", so at least three characters are

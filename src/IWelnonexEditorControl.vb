@@ -3,5 +3,6 @@
 ''' </summary>
 Public Interface IWelnonexEditorControl
     Property Text() As String
+    Property Value() As Object
     Property PokazacNull() As Boolean
 End Interface

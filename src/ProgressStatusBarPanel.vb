@@ -267,7 +267,7 @@ Public Class ProgressStatusBarPanel
     End If
 
     'We are ready to draw, find the width of the rectangle of the foreground region
-    Dim temp_value As Double = Math.Min(value_, max_)
+    Dim temp_value As Double = Math.Max(Math.Min(value_, max_), min_) - min_
 
     ' Worked example: with Bounds 200 wide, Min 0, Max 50 and Value 20, 200*20/50 = 80 pixels are
     ' filled. The max_ <= min_ check above keeps the divisor positive.

@@ -465,7 +465,7 @@ Public Class Synchronizator
     ' Jeśli mozliwe jest utworzenie albo istnieje już tablica o wskazanej nazwie, to funkcja zwraca prawdę, jeśli się nie udało - to fałsz
     Public Function TworzTabeleZFox(ByVal tabela_fox_ As String, ByVal tabela_sql_ As String, Optional ByVal _gdy_istnieje As GdyIstnieje = GdyIstnieje.NicNieRob) As Boolean
         Dim wynik As Boolean = False
-        Dim pomiar As Long
+        Dim pomiar As Long = Environment.TickCount
         komunikat = "Brak nazwy tabeli SQL lub FOX."
         If tabela_sql_ = "" Or tabela_fox_ = "" Then ObsluzBlad(obsluga_bledow, komunikat) : GoTo koniec
 
@@ -1085,7 +1085,7 @@ zamknij:
 
     Public Function SynchrObrotyFkMs(ByVal _ms As Integer, ByVal _bezwarunkowo As Boolean) As Boolean
         Dim wynik As Boolean = False
-        Using monit As New MonitorCloser("Import obrotów FK", , pokazac_mon)
+        Using monit As New MonitorCloser("Import obrotów FK", , Not pokazac_mon)
             Monitor.ZmienTekst("Proszę czekać ...")
             ' rok_ is 0 only when Rok was never set.
             If rok_ = 0 Then Throw New ArgumentNullException("Nie ustawiono roku księgowego w obiekcie Synchronizator.")

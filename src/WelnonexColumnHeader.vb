@@ -138,7 +138,7 @@ Public Class WelnonexColumnHeader
     ''' SzerokoscWzgledna are not among them.
     ''' </summary>
     Public Overloads Function Clone() As WelnonexColumnHeader
-        Clone = CType(MyBase.Clone(), WelnonexColumnHeader)
+        Clone = New WelnonexColumnHeader(Text, Width, column_mapping, format_, TextAlign)
         Clone.format_ = Me.format_
         Clone.column_mapping = Me.column_mapping
     End Function

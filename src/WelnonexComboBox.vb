@@ -7,7 +7,7 @@ Imports System.ComponentModel
 <ComponentModel.DefaultEvent("ValueChanged"), DebuggerDisplay("Name={Name}, Count={Count}, Value={Value}, Text={Text}")> _
 Public Class WelnonexComboBox
   Inherits ComboBox
-  Implements IWelnonexListControl, IZapisywalnyDoRejestru
+  Implements IWelnonexListControl, IWelnonexEditorControl, IZapisywalnyDoRejestru
 
 #Region "Pola"
   
@@ -460,7 +460,7 @@ Public Class WelnonexComboBox
   ''' Jeszcze lepsza wersja Addressof.
   ''' </summary>
   ''' <remarks></remarks>
-  Public Overrides Property Text() As String
+  Public Overrides Property Text() As String Implements IWelnonexEditorControl.Text
     Get
       ' Reads and writes from another thread are marshalled to the UI thread with Invoke, which
       ' blocks until the UI thread runs them.
@@ -529,7 +529,7 @@ Public Class WelnonexComboBox
   ''' Rozpoczyna wypełnianie listy.
   ''' </summary>
   ''' <remarks></remarks>
-  Public Overridable Sub Laduj()
+  Public Overridable Sub Laduj() Implements IWelnonexListControl.Fill
     wypelnij()
   End Sub
 
@@ -669,6 +669,10 @@ Public Class WelnonexComboBox
 
   Public Function NewComboBoxItem() As WelnonexComboBoxItem
     Return Lista.NewComboBoxItem()
+  End Function
+
+  Public Function OpisWgWartosci(ByVal _wartosc As Object) As String Implements IWelnonexListControl.OpisWgWartosci
+    Return Lista.OpisWgWartosci(_wartosc)
   End Function
 
 #End Region

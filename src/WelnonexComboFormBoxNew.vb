@@ -108,13 +108,13 @@ Imports System.ComponentModel
     Set(ByVal Value As WelnonexComboBox.Styl)
       styl_tekstu = Value
       Select Case styl_tekstu
-        Case WelnonexComboBox.Styl.DropDown
+        Case WelnonexComboBox.Styl.Edytowalny
           CBox.DropDownStyle = ComboBoxStyle.DropDown
-        Case WelnonexComboBox.Styl.DropDownList
+        Case WelnonexComboBox.Styl.TylkoLista
           CBox.DropDownStyle = ComboBoxStyle.DropDownList
-        ' DropDownKontynuacja uses the same editor style as DropDown. Only StylTekstu keeps the
+        ' TylkoListaZModyfikacjaTekstu uses the same editor style as Edytowalny. Only StylTekstu keeps the
         ' two apart. Values not listed leave DropDownStyle as it was.
-        Case WelnonexComboBox.Styl.DropDownKontynuacja
+        Case WelnonexComboBox.Styl.TylkoListaZModyfikacjaTekstu
           CBox.DropDownStyle = ComboBoxStyle.DropDown
       End Select
     End Set

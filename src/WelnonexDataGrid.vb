@@ -630,6 +630,7 @@ Public Class WelnonexDataGrid
         Catch ex As Exception
             Throw New System.Data.DataException("Błąd w WelnonexDataGrid podczas RowChanged: " + ex.Message)
         End Try
+        If e.Action = DataRowAction.Add Then OnDodanieWiersza(New ZmianaWierszaEventArgs(bind.Position, e.Row))
     End Sub
 
     ''' <summary>
@@ -640,6 +641,7 @@ Public Class WelnonexDataGrid
     Private Sub g_tabela_RowDeleted(ByVal sender As Object, ByVal e As System.Data.DataRowChangeEventArgs) Handles g_tabela.RowDeleted
         zapisz_zmiany()
         OnZmianaWartosciWiersza(New ZmianaWierszaEventArgs(bind.Position, CType(e.Row, DataRow)))
+        RaiseEvent PoUsunieciuWierszaEvent(Me, New ZmianaWierszaEventArgs(bind.Position, e.Row))
     End Sub
 
 #End Region
@@ -760,6 +762,13 @@ Public Class WelnonexDataGrid
                 End With
             End If
         End If
+    End Sub
+
+    Private Sub WelnonexDataGrid_CurrentCellChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.CurrentCellChanged
+        'wyjście z poprzedniej komórki (o ile jej wiersz jeszcze jest - porzucony nowy wiersz znika) i wejście w bieżącą
+        If poprz_kom.RowNumber < ListManager.Count Then mask_wyjdz(poprz_kom)
+        poprz_kom = CurrentCell
+        mask_wejdz(poprz_kom)
     End Sub
 
     ''' <summary>

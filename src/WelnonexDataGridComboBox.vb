@@ -7,7 +7,8 @@ Friend Class WelnonexDataGridComboBox
     Friend WithEvents list_box As WelnonexListBox
     ''' <summary>
     ''' Set when a mouse button is pressed in the list, and cleared each time the editor is shown.
-    ''' While it is True after a left click, a selection change closes the editor.
+    ''' While it is True after a left click, a selection change closes the editor, and so does
+    ''' releasing the button (Mono changes the selection before MouseDown is raised).
     ''' </summary>
     Private select_mysza As Boolean
     Private max_l_wierszy As Integer = 8
@@ -18,6 +19,8 @@ Friend Class WelnonexDataGridComboBox
         list_box.DrawMode = Windows.Forms.DrawMode.OwnerDrawFixed
         list_box.Cursor = Windows.Forms.Cursors.Arrow
         list_box.EnumToLong = True
+        ' ustal_wysokosc counts one pixel of border on each side.
+        list_box.BorderStyle = BorderStyle.FixedSingle
     End Sub
     Public Overloads ReadOnly Property Items() As ListBox.ObjectCollection
         Get
@@ -190,9 +193,10 @@ Friend Class WelnonexDataGridComboBox
     End Sub
     Private Sub WelnonexDataGridComboBox_EditorVisibleChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Me.EditorVisibleChanged
         ' Reset on each showing, so a click made during an earlier opening cannot make keyboard
-        ' selection close the box.
+        ' selection close the box. The list starts at the cell's value.
         If Me.EditorVisible Then
             select_mysza = False
+            list_box.Value = Value
         End If
     End Sub
     Private Sub list_box_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles list_box.KeyDown
@@ -208,6 +212,9 @@ Friend Class WelnonexDataGridComboBox
     End Sub
     Private Sub list_box_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles list_box.MouseDown
         select_mysza = (e.Button = Windows.Forms.MouseButtons.Left)
+    End Sub
+    Private Sub list_box_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles list_box.MouseUp
+        If select_mysza Then HideEditorBox()
     End Sub
 
     ''' <summary>

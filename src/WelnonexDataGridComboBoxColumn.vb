@@ -34,6 +34,15 @@ Public Class WelnonexDataGridComboBoxColumn
             list_box.GridCellReadOnly = Value
         End Set
     End Property
+    <System.ComponentModel.Category("Behavior")> _
+    Public Property StylTekstu() As WelnonexComboBox.Styl
+        Get
+            Return list_box.StylTekstu
+        End Get
+        Set(ByVal Value As WelnonexComboBox.Styl)
+            list_box.StylTekstu = Value
+        End Set
+    End Property
     <System.ComponentModel.Category("Data")> _
     Public ReadOnly Property Columns() As ListColumnHeaderCollection
         Get

@@ -32,7 +32,7 @@ Public Class WelnonexListBox
             ' A missing or Nothing value becomes empty text, because GetType on Nothing throws.
             ' Dates are shown in short form without the time.
             Try
-               val = roww.Item(col_idx)
+               val = roww(col_idx)
                If val.GetType() Is GetType(Date) Then
                   txt = CType(val, Date).ToShortDateString
                Else
@@ -166,7 +166,7 @@ Public Class WelnonexListBox
    End Property
 
    Private wartosc_cb As Object
-   Public Property Value() As Object
+   Public Property Value() As Object Implements IWelnonexListControl.Value, IWelnonexEditorControl.Value
       Get
          Return Me.wartosc_cb
       End Get
@@ -203,8 +203,8 @@ Public Class WelnonexListBox
       End Set
    End Property
 
-   Public Event ValueChanged As EventHandler
-   Public Event SelectedRowChanged As EventHandler
+   Public Event ValueChanged As EventHandler Implements IWelnonexListControl.ValueChanged
+   Public Event SelectedRowChanged As EventHandler Implements IWelnonexListControl.SelectedRowChanged
 
    Public Function OpisWgWartosci(ByVal _wartosc As Object) As String Implements IWelnonexListControl.OpisWgWartosci
       Return lista.OpisWgWartosci(_wartosc)
@@ -219,6 +219,23 @@ Public Class WelnonexListBox
    Public Sub CreateStandardColumns(ByVal _bound_column As System.Data.DataColumn, ByVal _show_column As System.Data.DataColumn) Implements IWelnonexListControl.CreateStandardColumns
       lista.CreateStandardColumns(_bound_column, _show_column)
    End Sub
+   Public Sub CreateStandardColumns(ByVal _bound_column As String, ByVal _show_column As String) Implements IWelnonexListControl.CreateStandardColumns
+      lista.CreateStandardColumns(_bound_column, _show_column)
+   End Sub
+
+   Public ReadOnly Property Count() As Integer Implements IWelnonexListControl.Count
+      Get
+         Return lista.Count
+      End Get
+   End Property
+   ''' <summary>
+   ''' Pozycje listy jako IWelnonexListControl.Items; Items zostaje kolekcją ListBox.
+   ''' </summary>
+   Private ReadOnly Property Pozycje() As WelnonexListControl.ItemTable Implements IWelnonexListControl.Items
+      Get
+         Return lista.Items
+      End Get
+   End Property
    Public Sub SetColumns(ByVal _bound_column_idx As Integer, ByVal ParamArray _show_column_idxs() As Integer)
       lista.SetColumns(_bound_column_idx, _show_column_idxs)
    End Sub

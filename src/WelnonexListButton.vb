@@ -92,8 +92,8 @@ Public Class WelnonexListButton
                 okno.Width = Me.Width
             End If
             ' The extra 2 pixels allow for the single-line border, so ItemHeight 13 with 5 items
-            ' gives 67, capped at the form's current height.
-            okno.Height = Math.Min(ListBox.ItemHeight * ListBox.Items.Count + 2, okno.Height)
+            ' gives 67, capped at the height of the form holding the button.
+            okno.Height = Math.Min(ListBox.ItemHeight * ListBox.Items.Count + 2, frm_gl.Height)
             okno.Show()
 
             ListBox.Focus()

@@ -616,6 +616,9 @@ Public Class WelnonexListControl
             End If
 
             For Each d As DataRow In wp
+                ' A deleted row stays in Rows until its deletion is accepted; auto refresh runs while
+                ' AcceptChanges commits the rows one by one.
+                If d.RowState = DataRowState.Deleted Then Continue For
                 lista_sk = New ArrayList
 
                 For Each c In Me.Columns
@@ -747,6 +750,9 @@ Public Class WelnonexListControl
             Throw New NotImplementedException("Nie zaimplementowano źródła danych typu: " & Me.zrodlo_listy.GetType.Name & ".")
         End If
 
+        ' The combo keeps its key while its items are cleared and filled again, so the position of
+        ' that key is set again here.
+        Me.SelectedIndex = Me.PozycjaWgWartosci(Me.Value)
         Me.EndUpdate()
     End Sub
 
@@ -808,9 +814,9 @@ Public Class WelnonexListControl
         Dim pozycja As WelnonexComboBoxItem
 
         ' The control shows the item's ToString. Its position must match the position kept in
-        ' index_table.
+        ' index_table, so an item the table skipped (a duplicate or Nothing key) is not shown.
         pozycja = Me.zrodlo_wartosci.Add(_kolumny)
-        Me.lista_add(pozycja.ToString())
+        If Me.zrodlo_wartosci.GetKeyValue(pozycja.Value) Is pozycja Then Me.lista_add(pozycja.ToString())
     End Sub
 
     ''' <summary>

@@ -184,15 +184,16 @@ Partial Public Class WelnonexPictureBox
         ' An empty _okno means the image size, so kw is 1. For a 2000x1000 image and a 500x500
         ' window, kw is 4.
         Dim kw As Single = CSng(Math.Max(Image.Width / _okno.Width, Image.Height / _okno.Height))
-        _okno.Width *= CInt(kw)
-        _okno.Height *= CInt(kw)
+        Dim bok As Integer = Math.Max(_okno.Width, _okno.Height) 'dłuższy bok okna = dłuższy bok JPG
+        _okno.Width = CInt(_okno.Width * kw)
+        _okno.Height = CInt(_okno.Height * kw)
 
         Dim bmp As New Bitmap(_okno.Width, _okno.Height, PixelFormat.Format32bppArgb)
         Dim gr As Graphics = Drawing.Graphics.FromImage(bmp)
         ' Drawing with _malowac_zrodlo False leaves disp_rect and the on-screen handles
         ' untouched.
         paint_(gr, New Rectangle(New Point(0, 0), _okno), Stany.PokazMaske, False)
-        ZennoMex.CreateJpgThumbnail(bmp, Rectangle.Empty, Math.Max(_okno.Width, _okno.Height), _kompresja_JPG, _stream)
+        ZennoMex.CreateJpgThumbnail(bmp, Rectangle.Empty, bok, _kompresja_JPG, _stream)
         gr.Dispose()
         _stream.Flush()
 
@@ -366,7 +367,6 @@ Partial Public Class WelnonexPictureBox
             End If
             mouse_p = p
         Else
-            If e.Clicks = 2 Then MsgBox("DDD")
             If Not maska.IsEmpty Then
                 If path_contains(hspot_SW, p) Then 'obracanie
                     ' Right-click on the rotate handle steps through 0, 45, 90 and 135; 135

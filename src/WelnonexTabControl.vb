@@ -374,8 +374,7 @@ Public Class WelnonexTabControl
     Private Sub przetworz_strony()
         Dim SelTab As TabPage = SelectedTab
         przetwarzanie_stron = True
-        ' Removes every page but the last one.
-        While TabPages.Count > 1
+        While TabPages.Count > 0
             TabPages.Remove(TabPages(0))
         End While
         For Each sr As opis_strony In strony

@@ -152,7 +152,7 @@ Friend Module odbce
 
                     Dim pom As String
                     pom = FoxConnStr("m:\bazy")
-                    pom = "Tabele Fisual FoxPro"
+                    pom = OdbcDSName
 
                     ' Empty user name and password; the name is looked up among the ODBC data
                     ' sources.
