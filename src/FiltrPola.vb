@@ -367,7 +367,20 @@ Public Class FiltrPola
         f.CancelButton = bt_czysc
         f.ResumeLayout()
         wynik = f.ShowDialog()
+        ' Under Mono a button's DialogResult closes the dialog before its Click runs, so Wyczyść
+        ' clears the rows after f_Closed. The state is brought up to date once more here.
+        f_Closed(f, EventArgs.Empty)
 
+    End Sub
+
+    ''' <summary>
+    ''' Kursor zaczyna w kolumnie Od. Pod Mono komórka z polem wyboru, do której tylko weszła siatka,
+    ''' przy wyjściu i tak zapisuje wartość, a w pustej tabeli jej wiersza jeszcze nie ma - ta edycja
+    ''' jest porzucana.
+    ''' </summary>
+    Private Sub f_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles f.Load
+        dg.EndEdit(dgc_wylacz, 0, True)
+        dg.CurrentCell = New DataGridCell(0, 1)
     End Sub
 
     ''' <summary>

@@ -30,7 +30,7 @@ Public Class Maskownica
     Private maska_ As String = ""
     Private format_ As String = ""
     Private typ_danych As TypyWartosci = TypyWartosci.Tekst
-    Private znaki_gl As ZnakiGlobalneAkcja = ZnakiGlobalneAkcja.NaKoncu
+    Private znaki_gl As ZnakiGlobalneAkcja = ZnakiGlobalneAkcja.Nie
 
     Public Sub New(ByVal _text_box As TextBox)
         text_box = _text_box
@@ -191,7 +191,7 @@ Public Class Maskownica
     ''' </summary>
     Private Sub text_box_KeyPress(ByVal sender As Object, ByVal e As KeyPressEventArgs) Handles text_box.KeyPress
         Dim w As String = wzor(), t As String = text_box.Text
-        If w = "" OrElse Char.IsControl(e.KeyChar) Then Return
+        If w = "" OrElse text_box.ReadOnly OrElse Char.IsControl(e.KeyChar) Then Return
         If globalne(e.KeyChar) Then
             e.Handled = Not maska_.StartsWith("*")
             Return

@@ -112,8 +112,8 @@ Imports System.ComponentModel
           CBox.DropDownStyle = ComboBoxStyle.DropDown
         Case WelnonexComboBox.Styl.TylkoLista
           CBox.DropDownStyle = ComboBoxStyle.DropDownList
-        ' TylkoListaZModyfikacjaTekstu uses the same editor style as Edytowalny. Only StylTekstu keeps the
-        ' two apart. Values not listed leave DropDownStyle as it was.
+        ' TylkoListaZModyfikacjaTekstu uses the same editor style as Edytowalny. Only StylTekstu
+        ' keeps the two apart. Values not listed leave DropDownStyle as it was.
         Case WelnonexComboBox.Styl.TylkoListaZModyfikacjaTekstu
           CBox.DropDownStyle = ComboBoxStyle.DropDown
       End Select

@@ -732,6 +732,10 @@ Public Class WelnonexDataGrid
             ' left as they are.
             If TypeOf tstyle.GridColumnStyles(kom_.ColumnNumber) Is WelnonexDataGridTextBoxColumn Then
                 With CType(tstyle.GridColumnStyles(kom_.ColumnNumber), WelnonexDataGridTextBoxColumn).Formatowanie
+                    'pole widoczne - Mono już edytuje w nim nową komórkę tej kolumny, pusta komórka - nie
+                    'ma czego maskować; tekstem wyjścia jest zatwierdzona wartość komórki (nie tekst pola)
+                    If .TextBox.Visible OrElse TypeOf Me(kom_) Is DBNull Then Exit Sub
+                    .Value = Me(kom_)
                     .text_box_Leave(Nothing, Nothing)
                     Me(kom_) = .TextBox.Text
                 End With
@@ -744,10 +748,10 @@ Public Class WelnonexDataGrid
         If tstyle IsNot Nothing Then
             If TypeOf tstyle.GridColumnStyles(kom_.ColumnNumber) Is WelnonexDataGridTextBoxColumn Then
                 With CType(tstyle.GridColumnStyles(kom_.ColumnNumber), WelnonexDataGridTextBoxColumn).Formatowanie
-                    ' DBNull is shown as empty text and dates as short date strings. Date
-                    ' cells get the formatter's Data written back, all others its text.
+                    ' An empty (DBNull) cell is left as it is, dates are shown as short date strings.
+                    ' Date cells get the formatter's Data written back, all others its text.
                     If TypeOf Me(kom_) Is DBNull Then
-                        .TextBox.Text = ""
+                        Exit Sub
                     ElseIf TypeOf (Me(CurrentCell)) Is DateTime Then
                         .TextBox.Text = CDate(Me(kom_)).ToShortDateString
                     Else

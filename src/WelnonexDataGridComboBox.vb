@@ -7,8 +7,7 @@ Friend Class WelnonexDataGridComboBox
     Friend WithEvents list_box As WelnonexListBox
     ''' <summary>
     ''' Set when a mouse button is pressed in the list, and cleared each time the editor is shown.
-    ''' While it is True after a left click, a selection change closes the editor, and so does
-    ''' releasing the button (Mono changes the selection before MouseDown is raised).
+    ''' While it is True after a left click, a selection change closes the editor.
     ''' </summary>
     Private select_mysza As Boolean
     Private max_l_wierszy As Integer = 8
@@ -212,9 +211,6 @@ Friend Class WelnonexDataGridComboBox
     End Sub
     Private Sub list_box_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles list_box.MouseDown
         select_mysza = (e.Button = Windows.Forms.MouseButtons.Left)
-    End Sub
-    Private Sub list_box_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles list_box.MouseUp
-        If select_mysza Then HideEditorBox()
     End Sub
 
     ''' <summary>

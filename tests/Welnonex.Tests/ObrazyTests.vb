@@ -113,10 +113,13 @@ Public Class ObrazyTests
                 End Using
             End Using
 
-            ' Dwuklik w masce: zoom i z powrotem.
+            ' Dwuklik w masce: zoom (cała kontrolka to obrócony obraz pod maską, z lewej czerwony) i z powrotem.
             pb.Wcisnij(230, 100, , 2)
             Assert.Equal(WelnonexPictureBox.Stany.Zoom, pb.Stan)
-            pb.Refresh()
+            Using bz As New Bitmap(400, 200)
+                pb.DrawToBitmap(bz, New Rectangle(0, 0, 400, 200))
+                Assert.True(bz.GetPixel(60, 150).R > 200 And bz.GetPixel(60, 150).B < 60)
+            End Using
             pb.Wcisnij(200, 100, , 2)
             Assert.Equal(WelnonexPictureBox.Stany.Kadrowanie, pb.Stan)
 
@@ -212,15 +215,15 @@ Public Class ObrazyTests
                 f.Controls.Add(fl)
                 f.Show()
                 fl.Filtr = "*.txt;readme"
-                fl.CoPokazac = WelnonexFileList.CoPokazacEnum.Nazwa Or WelnonexFileList.CoPokazacEnum.Rozmiar Or WelnonexFileList.CoPokazacEnum.DataModyfikacji
+                fl.CoPokazac = WelnonexFileList.CoPokazacEnum.Nazwa Or WelnonexFileList.CoPokazacEnum.Opis Or WelnonexFileList.CoPokazacEnum.Rozmiar Or WelnonexFileList.CoPokazacEnum.DataModyfikacji
                 fl.Path = fld
                 Dim el = fl.Items.Cast(Of ListViewItem).OrderBy(Function(i) i.Text).ToList
                 Assert.Equal({"a.txt", "b.TXT", "readme", "readme.txt"}, el.Select(Function(i) i.Text))
-                Assert.Equal({"", 1.536.ToString("G") & " kb", New Date(2020, 5, 17).ToShortDateString}, el(0).SubItems.Cast(Of ListViewItem.ListViewSubItem).Skip(1).Select(Function(s) s.Text))
-                Assert.Equal({150, 0, 80, 100}, fl.Columns.Cast(Of ColumnHeader).Select(Function(c) c.Width))
-                fl.CoPokazac = WelnonexFileList.CoPokazacEnum.Nazwa
+                Assert.Equal({1.536.ToString("G") & " kb", New Date(2020, 5, 17).ToShortDateString}, {el(0).SubItems(2).Text, el(0).SubItems(3).Text})
+                fl.CoPokazac = WelnonexFileList.CoPokazacEnum.Nazwa Or WelnonexFileList.CoPokazacEnum.DataModyfikacji
+                Assert.Equal({150, 0, 0, 100}, fl.Columns.Cast(Of ColumnHeader).Select(Function(c) c.Width))
                 fl.Laduj()
-                Assert.Equal({"", "", ""}, fl.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem).Skip(1).Select(Function(s) s.Text))
+                Assert.Equal({"", "", New Date(2020, 5, 17).ToShortDateString}, fl.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem).Skip(1).Select(Function(s) s.Text))
             End Using
         Finally
             Directory.Delete(fld, True)
