@@ -36,8 +36,10 @@ Public Class OknoPrzykladu
         Dim combo As New WelnonexComboBox With {.Location = New Point(10, 10), .Width = 240}
         combo.UstalZrodlo(firmy, "Id", "Nazwa")
         combo.Value = 2
-        Dim lista As New WelnonexListBox With {.Location = New Point(10, 45), .Size = New Size(360, 160)}
-        lista.CreateStandardColumns()
+        Dim lista As New WelnonexListBox With {.Location = New Point(10, 45), .Height = 160, .DrawMode = DrawMode.OwnerDrawFixed}
+        lista.Columns.Add(New WelnonexColumnHeader("", 40, "Id", "", HorizontalAlignment.Right))
+        lista.Columns.Add(New WelnonexColumnHeader("", 200, "Nazwa"))
+        lista.SetColumns(0, 0, 1)
         lista.ZrodloListy = firmy
         Dim pole As New TextBox With {.Location = New Point(400, 10), .Width = 200}
         Dim filtr As New FiltrPola With {.Location = New Point(610, 10), .Naglowek = "Firma", .NazwaPola = "Nazwa", .PoleTextBox = pole}
@@ -48,7 +50,7 @@ Public Class OknoPrzykladu
         Dim styl As New DataGridTableStyle With {.MappingName = zlecenia.TableName}
         Dim kolNumer As New DataGridTextBoxColumn With {.MappingName = "Numer", .HeaderText = "Numer", .Width = 80}
         Dim kolFirma As New WelnonexDataGridComboBoxColumn With {.MappingName = "Firma", .HeaderText = "Firma", .Width = 200}
-        kolFirma.CreateStandardColumns()
+        kolFirma.CreateStandardColumns(firmy.Columns("Id"), firmy.Columns("Nazwa"))
         kolFirma.ZrodloListy = firmy
         Dim kolUwagi As New WelnonexDataGridBigTextBoxColumn With {.MappingName = "Uwagi", .HeaderText = "Uwagi", .Width = 300, .DropDownLines = 5}
         styl.GridColumnStyles.AddRange(New DataGridColumnStyle() {kolNumer, kolFirma, kolUwagi})
