@@ -23,8 +23,10 @@ Public Class OknoPrzykladu
 
         Dim pasek As New WelnonexStatusBar With {.ShowPanels = True}
         Dim opis As New ColorStatusBarPanel With {.Text = "Firm: " & firmy.Rows.Count, .BackColor = Color.Navy, .ForeColor = Color.Yellow, .AutoSize = StatusBarPanelAutoSize.Contents}
-        Dim postep As New ProgressStatusBarPanel With {.Min = 0, .Max = 10, .Value = 7, .Width = 200}
+        Dim postep As New ProgressStatusBarPanel With {.Min = 0, .Max = 10, .Width = 200}
         pasek.Panels.AddRange(New StatusBarPanel() {opis, postep})
+        ' Panel postępu rysuje się, gdy zna już swój pasek: wartość po dodaniu.
+        postep.Value = 7
 
         Dim zakladki As New WelnonexTabControl With {.Dock = DockStyle.Fill}
         Dim strLista As New TabPage("Listy")

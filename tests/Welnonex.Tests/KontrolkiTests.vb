@@ -75,7 +75,6 @@ Public Class KontrolkiTests
             Assert.Equal(70, c.Width)
             Assert.Equal(100, d.Width)
             ' Z kolumną dopełniającą: procenty do 95, 5 zostaje dla niej, a reszta pikseli trafia do niej.
-            c.Width = 70
             Dim opis = New SzerKolumn() {New SzerKolumn(a, 60), New SzerKolumn(b, 60), New SzerKolumn(c, 0)}
             Kontrolki.DopasujKolumny(lv, opis)
             Assert.InRange(a.Width, (cw - 102) * 0.475 - 1, (cw - 102) * 0.475 + 1)
@@ -113,10 +112,11 @@ Public Class KontrolkiTests
             Kontrolki.DopasujKolumny(dg, New SzerKolumn() {New SzerKolumnDataGrid(k(0), 50), New SzerKolumnDataGrid(k(2), 0)})
             Assert.Equal(CInt(50.0F * (obszar - 52) / 100.0F), k(0).Width)
             Assert.Equal(50, k(1).Width)
-            Assert.Equal(obszar - 1, k(0).Width + k(1).Width + k(2).Width + 2)
+            ' Kolumna dopełniająca bierze resztę: szerokości i odstępy po pikselu wypełniają obszar.
+            Assert.Equal(obszar, k(0).Width + k(1).Width + k(2).Width + 3)
             k(1).Width = 80
             Kontrolki.DopasujOstatniaKolumne(dg)
-            Assert.Equal(obszar - 1, k(0).Width + k(1).Width + k(2).Width + 2)
+            Assert.Equal(obszar, k(0).Width + k(1).Width + k(2).Width + 3)
             Assert.Equal(80, k(1).Width)
         End Using
     End Sub
