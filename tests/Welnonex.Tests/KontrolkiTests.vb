@@ -1,15 +1,6 @@
 ' Testy dopasowania kolumn, paska stanu, zakładek, drzewa i nagłówków kolumn.
 Public Class KontrolkiTests
 
-    ''' <summary>Pokazuje formularz z kontrolkami w znanym miejscu ekranu.</summary>
-    Private Shared Function Forma(ParamArray kontrolki() As Control) As Form
-        Dim f As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New Point(0, 0), .Size = New Size(600, 400)}
-        f.Controls.AddRange(kontrolki)
-        f.Show()
-        Application.DoEvents()
-        Return f
-    End Function
-
     Private Shared Function Lista(szer As Integer, ParamArray kolumny() As ColumnHeader) As ListView
         Dim lv As New ListView With {.View = View.Details, .Width = szer, .Left = 10}
         lv.Columns.AddRange(kolumny)

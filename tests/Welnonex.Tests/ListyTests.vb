@@ -28,14 +28,6 @@ Public Class ListyTests
         End Sub
     End Class
 
-    Private Shared Function Forma(ByVal ParamArray k() As Control) As Form
-        Dim f As New Form With {.Width = 500, .Height = 400}
-        f.Controls.AddRange(k)
-        f.Show()
-        Application.DoEvents()
-        Return f
-    End Function
-
     Private Shared Function Tabela() As DataTable
         Dim dt As New DataTable("T")
         dt.Columns.Add("id", GetType(Integer))
