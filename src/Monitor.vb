@@ -75,6 +75,8 @@ Public Class Monitor
     End Function
 
     Friend Shared Sub Zamknij(ByVal _liczba_paskow As Integer)
+        ' Kroki paska zapalonego w bloku przechodzą na pasek pod nim (np. miesiąc na 48 kroków roku).
+        If _liczba_paskow > 0 AndAlso paski.Count > _liczba_paskow Then paski(_liczba_paskow - 1)(0) += paski(_liczba_paskow)(0)
         If paski.Count > _liczba_paskow Then paski.RemoveRange(_liczba_paskow, paski.Count - _liczba_paskow)
         poziom -= 1
         If poziom > 0 Then pokaz() : Exit Sub
@@ -173,7 +175,7 @@ End Class
 ''' <summary>
 ''' Otwiera Monitor na czas bloku Using (pokazuje go, chyba że _ukryj) i zamyka przy Dispose.
 ''' Zagnieżdżony MonitorCloser korzysta z monitora zewnętrznego i przy Dispose gasi tylko
-''' paski zapalone w swoim bloku.
+''' paski zapalone w swoim bloku, przekazując kroki pierwszego z nich paskowi pod nim.
 ''' </summary>
 Public Class MonitorCloser
     Implements IDisposable

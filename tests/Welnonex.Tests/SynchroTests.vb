@@ -55,6 +55,23 @@ Public Class SynchroTests
         MonitorZamkniety()
     End Sub
 
+    ' Jak SynchrObrotyFkDoMs: miesiąc w zagnieżdżonym bloku przesuwa pasek roku o swoje 4 kroki.
+    <Fact>
+    Public Sub ZagniezdzonyMonitorPrzekazujeKroki()
+        Using New MonitorCloser("Rok")
+            Monitor.ZapalPasek(48)
+            For miesiac = 1 To 2
+                Using New MonitorCloser("Miesiąc")
+                    Monitor.ZapalPasek(4)
+                    Monitor.ZwiekszPasek(4)
+                End Using
+                Dim pasek = Application.OpenForms.OfType(Of Monitor).Single.Controls.OfType(Of ProgressBar).Single
+                Assert.Equal({4 * miesiac, 48}, {pasek.Value, pasek.Maximum})
+            Next
+        End Using
+        MonitorZamkniety()
+    End Sub
+
     <Fact>
     Public Sub RokKsiegowy()
         Dim s = NowySynchro()
