@@ -178,7 +178,7 @@ EndSet:
         For Each tfld As String In tablica_folderow
             tym = znajdz_folder(tym, tfld)
             If tym Is Nothing Then
-                Uwaga("B³êdna " & ChrW(&H9C) & "cie¿ka ^+" & Path & "^-.")
+                Uwaga("B³êdna " & ChrW(&H9C) & "cie¿ka ^+" & _sciezka & "^-.")
                 Return Nothing
             End If
         Next
@@ -194,7 +194,7 @@ EndSet:
         Dim n As TreeNode = CType(_node, TreeNode)
         ' A node that holds exactly one child with empty text still has only its placeholder. Real
         ' folder names are never empty, so a loaded node does not match.
-        If n.Nodes.Count = 1 And n.Nodes(0).Text = "" Then
+        If n.Nodes.Count = 1 AndAlso n.Nodes(0).Text = "" Then
             Return laduj(n)
         End If
         Return True

@@ -184,7 +184,6 @@ Partial Public Class WelnonexPictureBox
         ' An empty _okno means the image size, so kw is 1. For a 2000x1000 image and a 500x500
         ' window, kw is 4.
         Dim kw As Single = CSng(Math.Max(Image.Width / _okno.Width, Image.Height / _okno.Height))
-        Dim bok As Integer = Math.Max(_okno.Width, _okno.Height) 'dłuższy bok okna = dłuższy bok JPG
         _okno.Width = CInt(_okno.Width * kw)
         _okno.Height = CInt(_okno.Height * kw)
 
@@ -193,7 +192,7 @@ Partial Public Class WelnonexPictureBox
         ' Drawing with _malowac_zrodlo False leaves disp_rect and the on-screen handles
         ' untouched.
         paint_(gr, New Rectangle(New Point(0, 0), _okno), Stany.PokazMaske, False)
-        ZennoMex.CreateJpgThumbnail(bmp, Rectangle.Empty, bok, _kompresja_JPG, _stream)
+        ZennoMex.CreateJpgThumbnail(bmp, Rectangle.Empty, Math.Max(_okno.Width, _okno.Height), _kompresja_JPG, _stream)
         gr.Dispose()
         _stream.Flush()
 

@@ -132,21 +132,22 @@ Public Class ObrazyTests
     End Sub
 
     <Fact>
-    Public Sub Save_zapisuje_JPG_wielkosci_okna()
+    Public Sub Save_zapisuje_ksztalt_okna_w_skali_obrazu()
         Using f As New Form
             Dim pb As Obraz = NowyObraz(f)
             pb.Mask = New RectangleF(0.25, 0.25, 0.5, 0.5)
-            For Each okno As Size In {New Size(100, 100), Size.Empty, New Size(1000, 500)}
+            ' Okno rośnie lub maleje tak, by obraz 400x200 zmieścił się w nim w swojej skali.
+            For Each okno As Size() In {({New Size(100, 100), New Size(400, 400)}), ({Size.Empty, New Size(400, 200)}), ({New Size(1000, 1000), New Size(400, 400)})}
                 Using ms As New MemoryStream
-                    pb.Save(ms, okno, 90)
+                    pb.Save(ms, okno(0), 90)
                     ms.Position = 0
                     Using b As New Bitmap(ms)
-                        Assert.Equal(If(okno.IsEmpty, pb.Image.Size, okno), b.Size)
-                        If okno.Width = 100 Then
-                            ' Obraz 100x50 na środku, białe pasy nad i pod nim, poza maską biały welon.
-                            Assert.True(b.GetPixel(50, 10).GetBrightness > 0.9)
-                            Assert.True(b.GetPixel(50, 40).R > 200 And b.GetPixel(50, 40).G < 60)
-                            Assert.True(b.GetPixel(5, 40).G > 100)
+                        Assert.Equal(okno(1), b.Size)
+                        If okno(1).Height = 400 Then
+                            ' Obraz 400x200 na środku, białe pasy nad i pod nim, poza maską biały welon.
+                            Assert.True(b.GetPixel(200, 40).GetBrightness > 0.9)
+                            Assert.True(b.GetPixel(200, 160).R > 200 And b.GetPixel(200, 160).G < 60)
+                            Assert.True(b.GetPixel(20, 160).G > 100)
                         End If
                     End Using
                 End Using
@@ -246,6 +247,56 @@ Public Class ObrazyTests
         Finally
             Directory.Delete(fld, True)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Drzewo z korzeniem "/" (węzeł "", jak dysk z LadujDyski) i jego folderem z folderem tymczasowym
+    ''' (jeszcze nie wczytanym; Dir nie czyta "\" pod Mono), w którym są alfa/a1 i pusta beta.
+    ''' Komunikaty Uwaga zegar zbiera i zamyka.
+    ''' </summary>
+    Private Function Drzewo(ByVal akcja As Action(Of WelnonexDirTree, String)) As List(Of String)
+        Dim komunikaty As New List(Of String)
+        Dim fld As String = Path.Combine(Path.GetTempPath(), "WelnonexDrzewo" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Path.Combine(fld, "alfa", "a1"))
+        Directory.CreateDirectory(Path.Combine(fld, "beta"))
+        Try
+            Using dt As New WelnonexDirTree, f As Form = Forma(dt), t As New Timer With {.Interval = 100}
+                AddHandler t.Tick, Sub()
+                                       Dim u As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Text = "Uwaga")
+                                       If u Is Nothing Then Return
+                                       komunikaty.Add(u.Controls.OfType(Of ColorLabel).Single.Text)
+                                       u.Close()
+                                   End Sub
+                t.Start()
+                dt.Nodes.Add("").Nodes.Add(fld.Split("/"c)(1)).Nodes.Add("")
+                akcja(dt, fld)
+            End Using
+        Finally
+            Directory.Delete(fld, True)
+        End Try
+        Return komunikaty
+    End Function
+
+    <Fact>
+    Public Sub DirTree_wczytany_folder_bez_podfolderow()
+        ' Pierwsze szukanie wczytuje pustą betę; drugie przechodzi przez nią tak samo.
+        Dim komunikaty = Drzewo(Sub(dt, k)
+                                    dt.Path = k & "/beta/x"
+                                    dt.Path = k & "/beta/x"
+                                End Sub)
+        Assert.Equal(2, komunikaty.Count)
+    End Sub
+
+    <Fact>
+    Public Sub DirTree_komunikat_nazywa_szukana_sciezke()
+        Dim brak As String = Nothing
+        Dim komunikaty = Drzewo(Sub(dt, k)
+                                    dt.Path = k & "/alfa/a1"
+                                    brak = k & "/alfa/brak"
+                                    dt.Path = brak
+                                    Assert.Equal(k.Replace("/", "\") & "\alfa\a1", dt.Path)
+                                End Sub)
+        Assert.EndsWith("^+" & brak & "^-.", komunikaty.Single)
     End Sub
 
 End Class
