@@ -534,10 +534,19 @@ Public Class WelnonexDataGrid
     End Sub
 
     ''' <summary>
+    ''' The grid commits the cell being edited in its OnLeave (under Mono only after raising Leave),
+    ''' so the row is ended after it.
+    ''' </summary>
+    Protected Overrides Sub OnLeave(ByVal e As System.EventArgs)
+        MyBase.OnLeave(e)
+        WelnonexDataGrid_Leave(Me, e)
+    End Sub
+
+    ''' <summary>
     ''' An edit still open when focus leaves is ended here. A new row that is still detached
     ''' afterwards is pushed into the list through EndCurrentEdit.
     ''' </summary>
-    Private Sub WelnonexDataGrid_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Leave
+    Private Sub WelnonexDataGrid_Leave(ByVal sender As Object, ByVal e As System.EventArgs)
         If DesignMode Then Exit Sub
         'Jeżeli trwa edycja.
         If dirty Then

@@ -179,6 +179,23 @@ Public Class MaskiTests
         Assert.Equal("Kod >= '12-345'", Filtr("Kod", "99-999", "12345||0").FiltrSql.Trim.Trim("("c, ")"c))
     End Sub
 
+    <Fact>
+    Public Sub FiltrPola_WpisaneIOdRazuOK()
+        Dim fp As New FiltrPola With {.NazwaPola = "firma", .NazwaPolaOpis = "Firma"}
+        Using f As New Form
+            f.Controls.Add(fp)
+            f.Show()
+            ' K wpisane w Do nowego wiersza, bez Tab i Enter fokus przechodzi na OK.
+            Okno(fp, Sub(dg)
+                         dg.CurrentCell = New DataGridCell(0, 2)
+                         Pisz(CType(dg.TableStyles(0).GridColumnStyles(2), WelnonexDataGridTextBoxColumn).TextBox, "K")
+                         dg.FindForm.Controls.OfType(Of Button).Single(Function(b) b.Text = "&OK").Focus()
+                     End Sub, "&OK")
+            Assert.Equal(" (firma <= 'K')", fp.FiltrSql)
+            Assert.Equal("Firma: ≤ K", fp.OpisFiltru)
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("99-999", "1a2345*6", "12-345", "12345", "Kod = '12-345'")>
     <InlineData("*99-999", "12*", "12*", "12*", "Kod LIKE '12%'")>
