@@ -437,7 +437,8 @@ Public Class WelnonexComboBox
         ' see the previous description.
         RaiseEvent ValueChanged(Me, New System.EventArgs)
 
-        Me.Text = Lista.Text
+        ' Text the user is typing stays as typed; the key only follows it.
+        If Not Lista.Pisanie Then Me.Text = Lista.Text
 
       End If
 

@@ -22,6 +22,8 @@ Public Class WelnonexListControl
     Public Event Resize As EventHandler
 
     Private pominac_SelectedValueChanged As Boolean = False
+    ' True while the key follows text typed into the control; that text is then not rewritten.
+    Friend Pisanie As Boolean = False
 
     ''' <summary>
     ''' Dodaj kontrolkę do klasy WelnonexListControl.
@@ -487,14 +489,15 @@ Public Class WelnonexListControl
     ''' <remarks></remarks>
     Friend Sub Refresh()
         ' The current key is read before the list is cleared, and restored after Fill through the
-        ' Value setter. If that key is gone from the refreshed source, the selection is cleared.
+        ' Value setter. If that key is gone from the refreshed source, the selection is cleared
+        ' (the control keeps the key across Clear and Fill, so Nothing is set instead).
         ' Resize is raised because the item set and column widths may have changed.
         Dim v As Object = Me.Value
         Me.BeginUpdate()
 
         Me.Clear()
         Me.Fill()
-        Me.Value = v
+        Me.Value = If(Me.PozycjaWgWartosci(v) < 0, Nothing, v)
 
         Me.EndUpdate()
         RaiseEvent Resize(Me, New EventArgs)
@@ -901,7 +904,9 @@ Public Class WelnonexListControl
         ' matches the current item's description therefore keeps the current key, even if another
         ' key has the same text.
         If Not Object.Equals(Me.Value, v) And Not Me.OpisWgWartosci(v) = Me.OpisWgWartosci(Me.Value) Then
+            Me.Pisanie = True
             Me.Value = v
+            Me.Pisanie = False
         End If
 
         Dim t As String = Me.Text

@@ -211,6 +211,43 @@ Public Class ListyTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData(WelnonexComboBox.Styl.Edytowalny, "Jeden", 1L)>
+    <InlineData(WelnonexComboBox.Styl.TylkoListaZModyfikacjaTekstu, "Xyz", Nothing)>
+    Public Sub ComboBox_PisanieNaWybranejPozycji(ByVal styl As WelnonexComboBox.Styl, ByVal wpisany As String, ByVal klucz As Object)
+        Dim cb As New WelnonexComboBox
+        Using f As Form = Forma(cb)
+            cb.StylTekstu = styl
+            cb.UstalZrodlo(Tabela(), "id", "nazwa")
+            cb.Value = 2
+            cb.Focus()
+            cb.SelectAll()
+            ' Tekst wpisany na zaznaczony opis zostaje; klucz idzie za tekstem (Nothing, gdy brak pozycji).
+            For Each z As Char In wpisany
+                Msg(cb, &H102, AscW(z))
+            Next
+            Assert.Equal(wpisany, cb.Text)
+            Assert.Equal(klucz, cb.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ComboBox_AutoRefreshPoUsunieciuWybranegoWiersza()
+        Dim cb As New WelnonexComboBox
+        Using f As Form = Forma(cb)
+            Dim dt As DataTable = Tabela()
+            cb.UstalZrodlo(dt, "id", "nazwa")
+            cb.AutoRefresh = True
+            cb.Value = 2
+            ' Wybrany wiersz usunięty z tabeli: po odświeżeniu wybór jest pusty.
+            dt.Rows(1).Delete()
+            dt.AcceptChanges()
+            Assert.Equal("Jeden|Trzy", Teksty(CType(cb, ComboBox).Items))
+            Assert.Null(cb.Value)
+            Assert.Equal("", cb.Text)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ComboBox_ListaMRU_WyborZapamietanyMiedzyUruchomieniami()
         Try
