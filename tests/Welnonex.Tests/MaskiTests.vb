@@ -104,14 +104,7 @@ Public Class MaskiTests
             Okno(fp, Sub(dg)
                          Dane(dg).Rows.Add("Alfa", "Delta", False)
                          Dane(dg).Rows.Add("Beta", "Cezar", True)
-                         Using t As New Timer With {.Interval = 100}
-                             AddHandler t.Tick, Sub()
-                                                    Dim u As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Text = "Uwaga")
-                                                    If u Is Nothing Then Return
-                                                    komunikaty.Add(u.Controls.OfType(Of ColorLabel).Single.Text)
-                                                    u.Close()
-                                                End Sub
-                             t.Start()
+                         Using t As Timer = ZbieraczUwag(komunikaty)
                              dg.FindForm.Controls.OfType(Of Button).Single(Function(b) b.Text = "&Test").PerformClick()
                          End Using
                      End Sub, "&OK")

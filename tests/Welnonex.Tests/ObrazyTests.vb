@@ -252,7 +252,7 @@ Public Class ObrazyTests
     ''' <summary>
     ''' Drzewo z korzeniem "/" (węzeł "", jak dysk z LadujDyski) i jego folderem z folderem tymczasowym
     ''' (jeszcze nie wczytanym; Dir nie czyta "\" pod Mono), w którym są alfa/a1 i pusta beta.
-    ''' Komunikaty Uwaga zegar zbiera i zamyka.
+    ''' Komunikaty Uwaga zbiera ZbieraczUwag.
     ''' </summary>
     Private Function Drzewo(ByVal akcja As Action(Of WelnonexDirTree, String)) As List(Of String)
         Dim komunikaty As New List(Of String)
@@ -260,14 +260,7 @@ Public Class ObrazyTests
         Directory.CreateDirectory(Path.Combine(fld, "alfa", "a1"))
         Directory.CreateDirectory(Path.Combine(fld, "beta"))
         Try
-            Using dt As New WelnonexDirTree, f As Form = Forma(dt), t As New Timer With {.Interval = 100}
-                AddHandler t.Tick, Sub()
-                                       Dim u As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Text = "Uwaga")
-                                       If u Is Nothing Then Return
-                                       komunikaty.Add(u.Controls.OfType(Of ColorLabel).Single.Text)
-                                       u.Close()
-                                   End Sub
-                t.Start()
+            Using dt As New WelnonexDirTree, f As Form = Forma(dt), t As Timer = ZbieraczUwag(komunikaty)
                 dt.Nodes.Add("").Nodes.Add(fld.Split("/"c)(1)).Nodes.Add("")
                 akcja(dt, fld)
             End Using

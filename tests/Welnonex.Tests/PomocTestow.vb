@@ -13,4 +13,17 @@ Friend Module PomocTestow
         Return f
     End Function
 
+    ''' <summary>Uruchomiony zegar, który odczytuje do listy tekst każdego okna Uwaga i je zamyka.</summary>
+    Friend Function ZbieraczUwag(ByVal komunikaty As List(Of String)) As Timer
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               Dim u As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Text = "Uwaga")
+                               If u Is Nothing Then Return
+                               komunikaty.Add(u.Controls.OfType(Of ColorLabel).Single.Text)
+                               u.Close()
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
 End Module
