@@ -8,6 +8,7 @@ Imports System.Drawing
 ''' </summary>
 Public Class ColorStatusBarPanel
     Inherits StatusBarPanel
+    Implements System.ComponentModel.ISupportInitialize
 
     Private font_ As Font
     Private back_color As System.Drawing.Color = Color.Empty
@@ -66,7 +67,9 @@ Public Class ColorStatusBarPanel
         If back_col.IsEmpty Then back_col = Parent.BackColor
         If fore_col.IsEmpty Then fore_col = Parent.ForeColor
         If fnt Is Nothing Then fnt = Parent.Font
-        sbdevent.Graphics.FillRectangle(New SolidBrush(back_col), sbdevent.Bounds)
+        Using b As New SolidBrush(back_col)
+            sbdevent.Graphics.FillRectangle(b, sbdevent.Bounds)
+        End Using
         Dim x As Integer
         Select Case sbpan.Alignment
             Case HorizontalAlignment.Left
@@ -78,13 +81,26 @@ Public Class ColorStatusBarPanel
                 ' For example Left 100, Width 120 and text 40 wide: 100 + 120 - 40 = 180.
                 x = CType(sbdevent.Bounds.Left + sbdevent.Bounds.Width - sbdevent.Graphics.MeasureString(sbpan.Text, fnt, sbdevent.Bounds.Width).Width, Integer)
         End Select
-        sbdevent.Graphics.DrawString(sbpan.Text, fnt, New SolidBrush(fore_col), x, sbdevent.Bounds.Top)
+        Using b As New SolidBrush(fore_col)
+            sbdevent.Graphics.DrawString(sbpan.Text, fnt, b, x, sbdevent.Bounds.Top)
+        End Using
     End Sub
 
     Private Sub sb_DrawItem(ByVal sender As Object, ByVal sbdevent As System.Windows.Forms.StatusBarDrawItemEventArgs) Handles sb.DrawItem
-        ' sb is only hooked after the first repaint call, and only events for this panel are
-        ' drawn.
+        ' sb is only hooked by EndInit or the first repaint call, and only events for this panel
+        ' are drawn.
         If sbdevent.Panel Is Me Then DrawItem(sbdevent)
+    End Sub
+
+    Private Sub ISupportInitialize_BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        MyBase.BeginInit()
+    End Sub
+
+    Private Sub ISupportInitialize_EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        MyBase.EndInit()
+        ' Designer code adds the panel to its status bar before EndInit, so the parent is known here
+        ' even when no property of this class is set.
+        If Parent IsNot Nothing Then sb = Parent
     End Sub
 
     Private Sub repaint()

@@ -7,6 +7,7 @@ Imports System.ComponentModel
 
 Public Class ProgressStatusBarPanel
   Inherits StatusBarPanel
+  Implements ISupportInitialize
 
 #Region "Fields"
   Private WithEvents sb As StatusBar
@@ -110,7 +111,7 @@ Public Class ProgressStatusBarPanel
     End Set
   End Property
 
-  Private Function ShouldSerializeLessMinColor() As Boolean
+  Private Function ShouldSerializeMinColor() As Boolean
     Return Not min_color.IsEmpty
   End Function
 
@@ -152,7 +153,7 @@ Public Class ProgressStatusBarPanel
     End Set
   End Property
 
-  Private Function ShouldSerializeLessGreaterThanMaxColor() As Boolean
+  Private Function ShouldSerializeGreaterThanMaxColor() As Boolean
     Return Not greater_than_max_color.IsEmpty
   End Function
 
@@ -199,6 +200,16 @@ Public Class ProgressStatusBarPanel
     Me.max_ = 0
     Me.value_ = 0
     Me.repaint()
+  End Sub
+
+  Private Sub ISupportInitialize_BeginInit() Implements ISupportInitialize.BeginInit
+    MyBase.BeginInit()
+  End Sub
+
+  Private Sub ISupportInitialize_EndInit() Implements ISupportInitialize.EndInit
+    MyBase.EndInit()
+    ' Designer code adds the panel to its status bar before EndInit, so the parent is known here.
+    If Me.Parent IsNot Nothing Then sb = Me.Parent
   End Sub
 
   'Private
@@ -274,9 +285,13 @@ Public Class ProgressStatusBarPanel
     Dim width As Integer = CInt(sbdevent.Bounds.Width * temp_value / (max_ - min_))
 
     'fill progress
-    gr.FillRectangle(New SolidBrush(panel_fore_color), sbdevent.Bounds.Left, sbdevent.Bounds.Top, width, sbdevent.Bounds.Height)
-    'fill background
-    gr.FillRectangle(New SolidBrush(panel_back_color), sbdevent.Bounds.Left + width + 1, sbdevent.Bounds.Top, sbdevent.Bounds.Width, sbdevent.Bounds.Height)
+    Using b As New SolidBrush(panel_fore_color)
+      gr.FillRectangle(b, sbdevent.Bounds.Left, sbdevent.Bounds.Top, width, sbdevent.Bounds.Height)
+    End Using
+    'fill background up to the right edge of the panel
+    Using b As New SolidBrush(panel_back_color)
+      gr.FillRectangle(b, sbdevent.Bounds.Left + width + 1, sbdevent.Bounds.Top, sbdevent.Bounds.Width - width - 1, sbdevent.Bounds.Height)
+    End Using
   End Sub
 
 End Class

@@ -134,12 +134,13 @@ Public Class WelnonexColumnHeader
     End Property
 
     ''' <summary>
-    ''' Only format and mapping are copied explicitly here; AutomatycznaSzerokosc and
-    ''' SzerokoscWzgledna are not among them.
+    ''' Copies text, width, alignment, format, mapping and both width settings.
     ''' </summary>
     Public Overloads Function Clone() As WelnonexColumnHeader
         Clone = New WelnonexColumnHeader(Text, Width, column_mapping, format_, TextAlign)
         Clone.format_ = Me.format_
         Clone.column_mapping = Me.column_mapping
+        Clone.auto_szerokosc = Me.auto_szerokosc
+        Clone.szer_wzgl = Me.szer_wzgl
     End Function
 End Class

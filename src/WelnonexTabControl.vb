@@ -17,10 +17,14 @@ Public Class WelnonexTabControl
     Private Const dxr As Integer = 3
 
     ''' <summary>
-    ''' Every registered page in registration order, keyed by the string form of its position at
-    ''' registration; hidden pages stay registered here.
+    ''' Every registered page in registration order, keyed by the string form of its registration
+    ''' number; hidden pages stay registered here.
     ''' </summary>
     Private strony As New Collection
+    ''' <summary>
+    ''' Registration number of the next page; it only grows, so a key is never reused after a removal.
+    ''' </summary>
+    Private nastepny_lp As Integer = 0
     Private cl_tab_back As System.Drawing.Color
     Private cl_selected_tab As System.Drawing.Color = System.Drawing.SystemColors.Control
     Private cl_unselected_tab As System.Drawing.Color = System.Drawing.Color.Wheat
@@ -121,24 +125,25 @@ Public Class WelnonexTabControl
         End Set
     End Property
 
-    Private Function ShouldSeralizePadding() As Boolean
+    Private Function ShouldSerializePadding() As Boolean
         Return Not Padding.Equals(min_padding())
     End Function
 
-    Private Function ShouldSeralizeSelectedTabColor() As Boolean
-        Return Not SelectedTabColor.Equals(cl_selected_tab)
+    ' Each colour is written out only when it differs from its field's initial value.
+    Private Function ShouldSerializeSelectedTabColor() As Boolean
+        Return Not SelectedTabColor.Equals(System.Drawing.SystemColors.Control)
     End Function
 
-    Private Function ShouldSeralizeUnselectedTabColor() As Boolean
-        Return Not UnselectedTabColor.Equals(cl_unselected_tab)
+    Private Function ShouldSerializeUnselectedTabColor() As Boolean
+        Return Not UnselectedTabColor.Equals(System.Drawing.Color.Wheat)
     End Function
 
-    Private Function ShouldSeralizeSelectedTabTextColor() As Boolean
-        Return Not SelectedTabTextColor.Equals(cl_selected_tab_text)
+    Private Function ShouldSerializeSelectedTabTextColor() As Boolean
+        Return Not SelectedTabTextColor.Equals(System.Drawing.SystemColors.ControlText)
     End Function
 
-    Private Function ShouldSeralizeUnselectedTabTextColor() As Boolean
-        Return Not UnselectedTabTextColor.Equals(cl_unselected_tab_text)
+    Private Function ShouldSerializeUnselectedTabTextColor() As Boolean
+        Return Not UnselectedTabTextColor.Equals(System.Drawing.SystemColors.ControlDarkDark)
     End Function
 
     ''' <summary>
@@ -154,29 +159,31 @@ Public Class WelnonexTabControl
         ' Message 15 is WM_PAINT; the custom drawing goes over what the base control has just
         ' painted.
         If m.Msg = 15 Then
-            Dim g As Graphics = Me.CreateGraphics
-            Dim r As Rectangle = New Rectangle(0, 0, Me.Bounds.Width, Me.Bounds.Height)
-            ' With pages present only the tab row plus 2 pixels is filled; with none the whole
-            ' control gets the strip colour.
-            If Me.TabPages.Count > 0 Then r.Height = Me.GetTabRect(0).Height + 2
-            g.FillRectangle(New SolidBrush(Me.BackTabColor), r)
-            ' Unselected tabs are drawn from right to left and the selected one last, so its
-            ' outline overlaps its neighbours.
-            For i As Integer = Me.TabPages.Count - 1 To 0 Step -1
-                If i <> Me.SelectedIndex Then
-                    Dim strona As TabPage = Me.TabPages.Item(i)
-                    If strona_widoczna(strona) Then
-                        new_paint(g, i)
-                    Else
-                        ' Hidden pages are still in TabPages, at the end, so their tabs are
-                        ' painted over with the strip colour.
-                        draw_back(g, i)
+            Using g As Graphics = Me.CreateGraphics
+                Dim r As Rectangle = New Rectangle(0, 0, Me.Bounds.Width, Me.Bounds.Height)
+                ' With pages present only the tab row plus 2 pixels is filled; with none the whole
+                ' control gets the strip colour.
+                If Me.TabPages.Count > 0 Then r.Height = Me.GetTabRect(0).Height + 2
+                Using br As New SolidBrush(Me.BackTabColor)
+                    g.FillRectangle(br, r)
+                End Using
+                ' Unselected tabs are drawn from right to left and the selected one last, so its
+                ' outline overlaps its neighbours.
+                For i As Integer = Me.TabPages.Count - 1 To 0 Step -1
+                    If i <> Me.SelectedIndex Then
+                        Dim strona As TabPage = Me.TabPages.Item(i)
+                        If strona_widoczna(strona) Then
+                            new_paint(g, i)
+                        Else
+                            ' Hidden pages are still in TabPages, at the end, so their tabs are
+                            ' painted over with the strip colour.
+                            draw_back(g, i)
+                        End If
                     End If
-                End If
-            Next
-            Dim index As Integer = MyBase.SelectedIndex
-            If index >= 0 Then new_paint(g, index)
-            g.Dispose()
+                Next
+                Dim index As Integer = MyBase.SelectedIndex
+                If index >= 0 Then new_paint(g, index)
+            End Using
         End If
     End Sub
 
@@ -193,7 +200,7 @@ Public Class WelnonexTabControl
         ' 16.
         Dim text_x As Integer = CInt(rect.Left + MyBase.Padding.X / 2 - dxl + 2)
         Dim text_y As Integer = CInt(rect.Top + MyBase.Padding.Y / 2)
-        If Me.ImageList IsNot Nothing Then
+        If Me.ImageList IsNot Nothing AndAlso st.ImageIndex >= 0 Then
             pic = Me.ImageList.Images.Item(st.ImageIndex)
             ' With an image list the text moves right by the image width plus the padding.
             text_x += pic.Size.Width + MyBase.Padding.X
@@ -206,19 +213,22 @@ Public Class WelnonexTabControl
             _g.DrawLine(pen, rect2.Right + dxr - 4, rect2.Bottom - 1, rect2.Right + dxr - 2, rect2.Bottom - 1)
             _g.DrawLine(pen, rect2.Right + dxr - 2, rect2.Bottom, rect2.Right + dxr, rect2.Bottom)
         End If
+        pen.Dispose()
         If _index = Me.SelectedIndex Then
             ' The selected tab grows by 2 pixels so it reaches down to the page.
             rect2.Height += 2
-            Dim b As Brush = New SolidBrush(cl_selected_tab)
-            rysuj_zakladke(_g, b, rect2)
-            _g.DrawString(text, Me.Font, New SolidBrush(cl_selected_tab_text), text_x, text_y)
+            Using b As Brush = New SolidBrush(cl_selected_tab), tb As Brush = New SolidBrush(cl_selected_tab_text)
+                rysuj_zakladke(_g, b, rect2)
+                _g.DrawString(text, Me.Font, tb, text_x, text_y)
+            End Using
         Else
             ' Unselected tabs and their text sit 1 pixel lower than the selected tab.
             rect2.Location = New Point(rect2.Left, rect2.Top + 1)
-            Dim b As Brush = New SolidBrush(cl_unselected_tab)
-            rysuj_zakladke(_g, b, rect2)
-            text_y += 1
-            _g.DrawString(text, Me.Font, New SolidBrush(cl_unselected_tab_text), text_x, text_y)
+            Using b As Brush = New SolidBrush(cl_unselected_tab), tb As Brush = New SolidBrush(cl_unselected_tab_text)
+                rysuj_zakladke(_g, b, rect2)
+                text_y += 1
+                _g.DrawString(text, Me.Font, tb, text_x, text_y)
+            End Using
         End If
         If pic IsNot Nothing Then _g.DrawImage(pic, rect2.Left + MyBase.Padding.X, rect2.Top + MyBase.Padding.Y)
     End Sub
@@ -228,7 +238,9 @@ Public Class WelnonexTabControl
     ''' </summary>
     Private Sub draw_back(ByVal _g As Graphics, ByVal _index As Integer)
         Dim rect As Rectangle = Me.GetTabRect(_index)
-        _g.FillRectangle(New SolidBrush(Me.BackTabColor), rect.X - 1, rect.Y - 2, rect.Width + 2, rect.Height + 2)
+        Using b As New SolidBrush(Me.BackTabColor)
+            _g.FillRectangle(b, rect.X - 1, rect.Y - 2, rect.Width + 2, rect.Height + 2)
+        End Using
     End Sub
 
     ''' <summary>
@@ -258,6 +270,7 @@ Public Class WelnonexTabControl
         _g.DrawLine(Pens.DarkGray, _r.Right - promien + dxr + 2, _r.Bottom - 3, _r.Right - promien + dxr + 3, _r.Bottom - 2)
         _g.DrawLine(Pens.Silver, _r.Right - promien + dxr + 2, _r.Bottom - 1, _r.Right - promien + dxr + 3, _r.Bottom - 1)
         _g.DrawLine(Pens.DimGray, _r.Right - promien + dxr + 3, _r.Bottom - 1, _r.Right - promien + dxr + 4, _r.Bottom - 1)
+        bg.Dispose()
     End Sub
 
     ''' <summary>
@@ -339,7 +352,8 @@ Public Class WelnonexTabControl
         ' Pages added back during a rebuild are already registered.
         If przetwarzanie_stron Then Exit Sub
         If TypeOf e.Control Is TabPage Then
-            Dim opis As New opis_strony(strony.Count, CType(e.Control, TabPage))
+            Dim opis As New opis_strony(nastepny_lp, CType(e.Control, TabPage))
+            nastepny_lp += 1
             strony.Add(opis, opis.lp.ToString())
         End If
     End Sub
@@ -353,6 +367,12 @@ Public Class WelnonexTabControl
                 Exit For
             End If
         Next
+    End Sub
+
+    Private Sub WelnonexTabControl_Selecting(ByVal sender As Object, ByVal e As System.Windows.Forms.TabControlCancelEventArgs) Handles Me.Selecting
+        ' Hidden pages stay in TabPages, so a click where their erased tab lies must not select them.
+        If przetwarzanie_stron Then Exit Sub
+        If e.TabPage IsNot Nothing AndAlso Not strona_widoczna(e.TabPage) Then e.Cancel = True
     End Sub
 
     ''' <summary>
@@ -427,7 +447,7 @@ Public Class WelnonexTabControl
 
     Private Class opis_strony
         ''' <summary>
-        ''' Position at registration, also used as the collection key.
+        ''' Registration number, also used as the collection key.
         ''' </summary>
         Public lp As Integer
         Public strona As TabPage

@@ -113,8 +113,9 @@ Public Class WelnonexTreeView
       Dim s As String = _reg.PobParam(FindForm.GetType.ToString & ":" & Name & ":Path")
 
       ' When the stored path is already selected, assigning it would not change the selection.
-      ' AfterSelect is raised here so handlers still run.
-      If SelectedPath = s Then
+      ' AfterSelect is raised here so handlers still run; with no node selected there is none to
+      ' report.
+      If SelectedNode IsNot Nothing AndAlso SelectedPath = s Then
          OnAfterSelect(New TreeViewEventArgs(SelectedNode))
       Else
          SelectedPath = s

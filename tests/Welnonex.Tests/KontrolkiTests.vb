@@ -209,6 +209,16 @@ Public Class KontrolkiTests
             Using bmp = Rysuj(sb)
                 Assert.Equal(sb.BackColor.ToArgb(), bmp.GetPixel(135, sb.Height \ 2).ToArgb())
             End Using
+            ' Zwykły pasek jak w kodzie projektanta: panel bez ustawionych kolorów rysuje się po EndInit.
+            Dim zwykly As New StatusBar With {.ShowPanels = True}
+            Dim cz As New ColorStatusBarPanel With {.Text = "WWW", .Width = 150}
+            CType(cz, System.ComponentModel.ISupportInitialize).BeginInit()
+            zwykly.Panels.Add(cz)
+            CType(cz, System.ComponentModel.ISupportInitialize).EndInit()
+            f.Controls.Add(zwykly)
+            Using bmp = Rysuj(zwykly)
+                Assert.True(Ile(bmp, panel, zwykly.ForeColor) > 0)
+            End Using
         End Using
     End Sub
 
@@ -300,6 +310,17 @@ Public Class KontrolkiTests
                 Assert.Same(s(0), tc.TabPages(2))
                 Assert.Equal(0, Ile(bmp, r, Color.Wheat))
                 Assert.True(Ile(bmp, r, Color.SteelBlue) > r.Width * r.Height \ 2)
+                ' Kliknięcie w miejsce ukrytej zakładki jej nie wybiera.
+                Dim klik As New MouseEventArgs(MouseButtons.Left, 1, r.Left + r.Width \ 2, r.Top + r.Height \ 2, 0)
+                GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tc, {klik})
+                Assert.Same(s(1), tc.SelectedTab)
+            End Using
+            ' Z listą obrazków strona bez obrazka (ImageIndex -1) też się maluje.
+            tc.ImageList = New ImageList
+            tc.ImageList.Images.Add(New Bitmap(16, 16))
+            Using bmp = Zrzut(tc)
+                Dim r = tc.GetTabRect(0)
+                Assert.True(Ile(bmp, r, Color.LightGreen) > r.Width * r.Height \ 3)
             End Using
         End Using
     End Sub
@@ -323,6 +344,12 @@ Public Class KontrolkiTests
             tc.ShowTab(s(2))
             Assert.Equal({s(0), s(2), s(1)}, tc.TabPages.Cast(Of TabPage).ToArray())
             Assert.Same(s(0), tc.SelectedTab)
+            ' Strona dodana po usunięciu innej też jest zarejestrowana.
+            tc.TabPages.Remove(s(0))
+            Dim nowa As New TabPage("Czwarta")
+            tc.TabPages.Add(nowa)
+            tc.HideTab(s(2))
+            Assert.Equal({nowa, s(1), s(2)}, tc.TabPages.Cast(Of TabPage).ToArray())
         End Using
     End Sub
 
@@ -363,6 +390,10 @@ Public Class KontrolkiTests
         Dim w() As WelnonexTreeNode = Nothing
         Dim tv = Drzewo(w)
         Using f = Forma(tv)
+            ' Bez zapisanej ścieżki i wybranego węzła LoadPath nie zgłasza AfterSelect bez węzła.
+            tv.SelectedNode = Nothing
+            AddHandler tv.AfterSelect, Sub(s, e) Assert.NotNull(e.Node.Text)
+            tv.LoadPath(New TBListaParametrowReg(Microsoft.Win32.Registry.CurrentUser, "Software\WelnonexTests\Brak"))
             Assert.Equal({"Polska/Mazowsze/Warszawa", "Niemcy/Mazowsze"}, {w(2).Sciezka, w(4).Sciezka})
             Assert.Equal({1, 2, 3}, {w(0).Poziom, w(1).Poziom, w(2).Poziom})
             ' Ścieżka bez względu na wielkość liter.
