@@ -101,12 +101,14 @@ Public Class WelnonexComboBoxItem
             ToString = ""
             For Each kol In list_ctrl.ShowColumns
                 Dim kol_val As Object = Me(kol.Index)
+                ' Nothing is shown as empty text.
+                If kol_val Is Nothing Then kol_val = ""
                 Select Case System.Type.GetTypeCode(kol_val.GetType)
                     Case TypeCode.DateTime
                         ' Dates use the current culture's short date form, without the time.
                         ToString &= ", " & CDate(Me(kol.Index)).ToShortDateString
                     Case Else
-                        ToString &= ", " & Me(kol.Index).ToString
+                        ToString &= ", " & kol_val.ToString
                 End Select
             Next
             ' Drops the leading ", " added before the first column.

@@ -603,7 +603,7 @@ Public Class WelnonexListControl
         If TypeOf Me.zrodlo_listy Is DataTable Then
             ' Table-based sources need at least one visible column, and every visible column needs
             ' a mapping. Otherwise Fill leaves the list empty and raises no error. Every early
-            ' exit after BeginUpdate calls EndUpdate to keep the pair balanced.
+            ' exit or throw after BeginUpdate calls EndUpdate to keep the pair balanced.
             If Not Me.kolumny_ustawione Then
                 Me.EndUpdate()
                 Exit Sub
@@ -627,7 +627,7 @@ Public Class WelnonexListControl
                 For Each c In Me.Columns
                     ' Every column, not only the visible ones, must have a source column, because
                     ' each one becomes a value of the item.
-                    If c.ColumnMapping = "" Then Throw New System.NullReferenceException("Nie ustalono kolumny źródłowej dla kolumny listy.")
+                    If c.ColumnMapping = "" Then Me.EndUpdate() : Throw New System.NullReferenceException("Nie ustalono kolumny źródłowej dla kolumny listy.")
                     lista_sk.Add(d.Item(c.ColumnMapping))
                 Next
 
@@ -640,6 +640,7 @@ Public Class WelnonexListControl
             End If
 
             If Not Me.zrodlo_listy_filtr = "" Then
+                Me.EndUpdate()
                 Throw New NotImplementedException("Nie zaimplementowano filtrowania dla źródła typu DataView.")
             End If
 
@@ -647,7 +648,7 @@ Public Class WelnonexListControl
                 lista_sk = New ArrayList
 
                 For Each c In Me.Columns
-                    If c.ColumnMapping = "" Then Throw New System.NullReferenceException("Nie ustalono kolumny źródłowej dla kolumny listy.")
+                    If c.ColumnMapping = "" Then Me.EndUpdate() : Throw New System.NullReferenceException("Nie ustalono kolumny źródłowej dla kolumny listy.")
                     lista_sk.Add(dw.Row.Item(c.ColumnMapping))
                 Next
 
@@ -661,13 +662,14 @@ Public Class WelnonexListControl
             End If
 
             If Not Me.zrodlo_listy_filtr = "" Then
+                Me.EndUpdate()
                 Throw New NotImplementedException("Nie zaimplementowano filtrowania dla źródła typu tablica DataRow.")
             End If
 
             For Each d As DataRow In CType(Me.zrodlo_listy, DataRow())
                 lista_sk = New ArrayList
                 For Each c In Me.Columns
-                    If c.ColumnMapping = "" Then Throw New System.NullReferenceException("Nie ustalono kolumny źródłowej dla kolumny listy.")
+                    If c.ColumnMapping = "" Then Me.EndUpdate() : Throw New System.NullReferenceException("Nie ustalono kolumny źródłowej dla kolumny listy.")
                     lista_sk.Add(d.Item(c.ColumnMapping))
                 Next
                 Me.DodajPozycje(lista_sk)
@@ -677,8 +679,8 @@ Public Class WelnonexListControl
             Dim a As Array = CType(Me.zrodlo_listy, Array)
             Dim liczba_kolumn As Integer
 
-            If a.Rank > 2 Then Throw New ArgumentException("Tablica źródłowa nie może mieć więcej niż dwa wymiary.")
-            If Not Me.zrodlo_listy_filtr = "" Then Throw New NotImplementedException("Nie zaimplementowano filtrowania dla źródła typu DataBiew.")
+            If a.Rank > 2 Then Me.EndUpdate() : Throw New ArgumentException("Tablica źródłowa nie może mieć więcej niż dwa wymiary.")
+            If Not Me.zrodlo_listy_filtr = "" Then Me.EndUpdate() : Throw New NotImplementedException("Nie zaimplementowano filtrowania dla źródła typu DataBiew.")
             ' A two-dimensional array is enumerated row by row, and all values of one row form one
             ' item. For example, a 3×2 array gives 3 items of 2 strings each. A one-dimensional
             ' array gives one single-string item per element. Nothing becomes "".
@@ -687,7 +689,7 @@ Public Class WelnonexListControl
 
                 ' Liczba kolumn - źródeł danych w tablicy nie może być mniejsza od liczby
                 ' kolumn listy - nadmiarowe kolumny źródeł danych będą ignorowane.
-                If liczba_kolumn < Me.ColumnCount Then Throw New ArgumentException("Liczba kolumn w tabeli źródłowej jest mniejsza od liczby kolumn listy.")
+                If liczba_kolumn < Me.ColumnCount Then Me.EndUpdate() : Throw New ArgumentException("Liczba kolumn w tabeli źródłowej jest mniejsza od liczby kolumn listy.")
             Else
                 liczba_kolumn = 1
             End If
@@ -723,7 +725,7 @@ Public Class WelnonexListControl
                 lista_sk = New ArrayList
 
                 For Each c In Me.Columns
-                    If c.ColumnMapping = "" Then Throw New System.NullReferenceException("Nie ustalono kolumny źródłowej dla kolumny listy.")
+                    If c.ColumnMapping = "" Then Me.EndUpdate() : Throw New System.NullReferenceException("Nie ustalono kolumny źródłowej dla kolumny listy.")
                     lista_sk.Add(wartosc_zrodlowa.Item(c.ColumnMapping))
                 Next
 
@@ -828,8 +830,9 @@ Public Class WelnonexListControl
     ''' <param name="_wartosc"></param>
     ''' <remarks></remarks>
     Public Sub DodajPozycje(ByVal _wartosc As WelnonexComboBoxItem)
+        ' As above: an item the table skipped is not shown.
         Me.zrodlo_wartosci.Add(_wartosc)
-        Me.lista_add(_wartosc.ToString())
+        If Me.zrodlo_wartosci.GetKeyValue(_wartosc.Value) Is _wartosc Then Me.lista_add(_wartosc.ToString())
     End Sub
 
     ''' <summary>

@@ -525,6 +525,10 @@ Public Class ListyTests
             ' Powtórzony klucz: zostaje pierwsza pozycja, lista i słowniki się zgadzają.
             Assert.Equal("A|C|A", Teksty(CType(cb, ComboBox).Items))
             cb.DodajPozycje(2, "D")
+            Dim p As WelnonexComboBoxItem = cb.NewComboBoxItem()
+            p.Add(1) : p.Add("E")
+            cb.DodajPozycje(p)
+            Assert.Equal("A|C|A", Teksty(CType(cb, ComboBox).Items))
             Assert.Equal(3, cb.Count)
             cb.Value = 2
             Assert.Equal("C", cb.Text)
@@ -554,6 +558,9 @@ Public Class ListyTests
             Assert.Equal(New Object() {"b", 3L, "a", 10L}, Enumerable.Range(0, 4).Select(Function(i) cb.Items.GetKeyByIndex(i)).ToArray)
             cb.SelectedIndex = 2
             Assert.Equal("a", cb.Value)
+            ' Opis Nothing pokazywany jako pusty tekst.
+            cb.DodajPozycje(4, Nothing)
+            Assert.Equal("Bez|3|Akacja|Dziesięć|", Teksty(CType(cb, ComboBox).Items))
         End Using
     End Sub
 
