@@ -264,9 +264,9 @@ Public Class WelnonexComboBox
     Set(ByVal Value As Object)
       null_value = Value
 
-      ' Gdy wartością != null jest null, ustaw ją na nullValue
+      ' Gdy wartością jest null, ustaw ją na nullValue
       If Lista.Items.ContainsKey(null_value) Then
-        If Not Object.Equals(Me.Value, null_value) Then Me.Value = null_value
+        If Me.Value Is Nothing Then Me.Value = null_value
       End If
     End Set
   End Property
@@ -656,6 +656,8 @@ Public Class WelnonexComboBox
         End If
       Catch ex As Exception
         opis = ex.Message
+        ' Bez linii nie ma czego dopisać do MRU.
+        Exit Sub
       End Try
 
       OnDodajDoMRU(mre.Linia)

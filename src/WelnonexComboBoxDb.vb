@@ -47,12 +47,12 @@ Public Class WelnonexComboBoxDb
       ' NotImplementedException.
       If TypeOf cn Is SqlClient.SqlConnection Then
          Dim sql As New SqlClient.SqlCommand(sql_, CType(cn, SqlClient.SqlConnection))
+         Dim dr As SqlClient.SqlDataReader = Nothing
          Try
             ' The connection is opened only when Closed or Broken, and it is not closed here.
             If cn.State = ConnectionState.Closed Or _
                cn.State = ConnectionState.Broken Then cn.Open()
 
-            Dim dr As SqlClient.SqlDataReader
             dr = sql.ExecuteReader
 
             Dim lista As New ArrayList
@@ -75,7 +75,8 @@ Public Class WelnonexComboBoxDb
             dr.Close()
          Catch ex As Exception
             ' Failures while opening, executing or reading are shown as a message and not
-            ' rethrown.
+            ' rethrown. A reader left open by a failed read is closed first.
+            If dr IsNot Nothing Then dr.Close()
             ZennoMex.Uwaga("Brak mo¿liwo" & ChrW(&H9C) & "ci utworzenia listy:|" & ex.Message)
          End Try
       ElseIf TypeOf cn Is OleDb.OleDbConnection Then

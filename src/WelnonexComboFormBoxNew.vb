@@ -352,6 +352,8 @@ Imports System.ComponentModel
       If res = System.Windows.Forms.DialogResult.OK Or res = System.Windows.Forms.DialogResult.Yes Then
         RaiseEvent AfterFormClick(Me, New FormClickEventArgs(form))
       End If
+      ' A form created here from FormKatalog is released once the handlers have read it.
+      If fc_e.Form Is Nothing Then form.Dispose()
 
     Else
       ' With no FormKatalog set, the button still raises AfterFormClick, but with Form as Nothing.

@@ -72,7 +72,9 @@ Public Class WelnonexListBox
                rect.Location = New PointF(rect.X + rect.Width - v_width, rect.Y)
             End If
 
-            _e.Graphics.DrawString(txt, _e.Font, New SolidBrush(_e.ForeColor), rect)
+            Using pedzel As New SolidBrush(_e.ForeColor)
+               _e.Graphics.DrawString(txt, _e.Font, pedzel, rect)
+            End Using
             ' The offset advances by the full column width while the text was drawn 1 px
             ' narrower. This leaves room for the separator line.
             tob += co.Width

@@ -150,7 +150,7 @@ Public Class WelnonexListButton
     Private Sub frm_gl_KeyDown(ByVal sender As Object, _
         ByVal e As System.Windows.Forms.KeyEventArgs) Handles frm_gl.KeyDown
         If e.KeyCode = System.Windows.Forms.Keys.Escape Then
-            MsgBox("ESC")
+            schowaj()
         End If
 
     End Sub
