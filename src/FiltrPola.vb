@@ -272,13 +272,13 @@ Public Class FiltrPola
         If od_.TextBezMaski > "" Or do_.TextBezMaski > "" Then
             If od_.TextBezMaski > "" Then
                 ' The field condition comes out as an equality. Changing "=" to ">=" makes it a
-                ' lower bound, and "<=" below makes it an upper bound. Every "=" in that text is
-                ' replaced.
-                str = str & od_.FiltrSql(nzw_pola).Replace("=", ">=")
+                ' lower bound, and "<=" below makes it an upper bound. Only the operator after the
+                ' field name is replaced, an "=" inside the value stays.
+                str = str & Strings.Replace(od_.FiltrSql(nzw_pola), nzw_pola & " = ", nzw_pola & " >= ", 1, 1)
             End If
             If do_.TextBezMaski > "" Then
                 If od_.TextBezMaski > "" Then str = str & " AND "
-                str = str & do_.FiltrSql(nzw_pola).Replace("=", "<=")
+                str = str & Strings.Replace(do_.FiltrSql(nzw_pola), nzw_pola & " = ", nzw_pola & " <= ", 1, 1)
             End If
             str = str & ")"
         End If
@@ -370,6 +370,8 @@ Public Class FiltrPola
         ' Under Mono a button's DialogResult closes the dialog before its Click runs, so Wyczyść
         ' clears the rows after f_Closed. The state is brought up to date once more here.
         f_Closed(f, EventArgs.Empty)
+        ' Everything needed is in tb, so the dialog with its grid and buttons is released.
+        f.Dispose()
 
     End Sub
 

@@ -141,6 +141,7 @@ Public Class MaskiTests
     <InlineData("*a||1", "Cezar,Echo,Epsilon,O'Brien", "F: ≠ *a")>
     <InlineData("O'Brien|O'Brien|0", "O'Brien", "F: = O'Brien")>
     <InlineData("||0;||1", "Alfa,Beta,Cezar,Delta,Echo,Epsilon,Kappa,O'Brien", "")>
+    <InlineData("Kappa||0;||0", "Kappa,O'Brien", "F: ≥ Kappa")>
     <InlineData("", "Alfa,Beta,Cezar,Delta,Echo,Epsilon,Kappa,O'Brien", "")>
     Public Sub FiltrPola_Reguly(ByVal wiersze As String, ByVal firmy As String, ByVal opis As String)
         Dim fp As FiltrPola = Filtr("Nazwa", "", wiersze)
