@@ -438,9 +438,13 @@ Public Class WelnonexDataGrid
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         ' Pending changes are written to the database before base disposal, provided an
-        ' adapter and a table are set.
-        zapisz_zmiany()
-        MyBase.Dispose(disposing)
+        ' adapter and a table are set; not from the finalizer, and base disposal runs even if
+        ' the write fails.
+        Try
+            If disposing Then zapisz_zmiany()
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
     End Sub
 
     Private Sub WelnonexDataGrid_DataSourceChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.DataSourceChanged
@@ -658,20 +662,19 @@ Public Class WelnonexDataGrid
 #Region "Funkcje dostepne dla sterowania z programu"
 
     ''' <summary>
-    ''' Uses the form's BindingContext, not the grid's. The grid must be on a form. For a
-    ''' DataSet source, DataMember must be a plain table name.
+    ''' Uses the grid's own list manager (DataSource with DataMember), so the row is the one shown
+    ''' as current, in the view's order (also when sorted).
     ''' </summary>
     Public Function AktualnyWiersz() As DataRow
-        Dim form1 As Form
-        form1 = Me.FindForm()
-        Dim i As Integer = form1.BindingContext(Me.DataSource).Position
+        Dim bm As BindingManagerBase = Me.BindingContext(Me.DataSource, Me.DataMember)
+        Dim i As Integer = bm.Position
 
         If TypeOf Me.DataSource Is DataView Then
             Return CType(Me.DataSource, DataView)(i).Row
         ElseIf TypeOf Me.DataSource Is DataTable Then
-            Return CType(Me.DataSource, DataTable).Rows(i)
+            Return CType(bm.Current, DataRowView).Row
         ElseIf TypeOf Me.DataSource Is DataSet Then
-            Return CType(Me.DataSource, DataSet).Tables(Me.DataMember).Rows(i)
+            Return CType(bm.Current, DataRowView).Row
         Else
             Return Nothing
         End If
@@ -866,8 +869,8 @@ Public Class WelnonexDataGrid
     End Sub
 
     ''' <summary>
-    ''' Every column of every table style is written with its table mapping name, column mapping
-    ''' name and width.
+    ''' Every column of every table style not listed in SzerokosciWzgledneKolumn is written with its
+    ''' table mapping name, column mapping name and width.
     ''' </summary>
     Public Sub ZapiszDoRejestru(ByVal sender As Object, ByVal _reg As TBListaParametrowReg, ByVal _nazwa As String) Implements IZapisywalnyDoRejestru.ZapiszDoRejestru
         Dim l As New Welnonex.DsKontrolki
@@ -879,7 +882,7 @@ Public Class WelnonexDataGrid
 
         For Each ts In TableStyles
             For Each cs In ts.GridColumnStyles
-                If Not szer_kolumn Is Nothing AndAlso Array.IndexOf(szer_kolumn, cs) >= 0 Then
+                If Not szer_kolumn Is Nothing AndAlso Array.Exists(szer_kolumn, Function(sz) sz.Kolumna Is cs) Then
                 Else
                     kol = w.NewKolumnyRow
                     kol.Modul = ts.MappingName

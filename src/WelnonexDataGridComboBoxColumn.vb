@@ -69,6 +69,7 @@ Public Class WelnonexDataGridComboBoxColumn
             For Each it As Object In Value
                 list_box.Items.Add(it)
             Next
+            list_box.ustal_wysokosc()
         End Set
     End Property
     <System.ComponentModel.DefaultValue(False), System.ComponentModel.Category("Data"), System.ComponentModel.Description("Automatyczna aktualizacja listy.")> _

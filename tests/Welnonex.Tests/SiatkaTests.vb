@@ -213,18 +213,30 @@ Public Class SiatkaTests
     End Sub
 
     <Theory>
-    <InlineData(0)>
-    <InlineData(3)>
-    Public Sub Skocz_NaKonceTabeli(ByVal ile As Integer)
+    <InlineData(0, False)>
+    <InlineData(3, False)>
+    <InlineData(3, True)>
+    Public Sub Skocz_NaKonceTabeli(ByVal ile As Integer, ByVal przez_zbior As Boolean)
         Dim tb As DataTable = Tabela(ile)
         Dim dg As WelnonexDataGrid = Siatka(tb, New DataGridTextBoxColumn With {.MappingName = "Opis"})
         Try
+            If przez_zbior Then
+                ' Tabela zbioru wskazana przez DataMember.
+                Dim ds As New DataSet
+                ds.Tables.Add(tb)
+                dg.SetDataBinding(ds, "T")
+            End If
             dg.Skocz(WelnonexDataGrid.GdzieSkoczyc.Koniec)
             Assert.Equal(ile - 1, dg.Pozycja)
             If ile > 0 Then Assert.Same(tb.Rows(ile - 1), dg.AktualnyWiersz)
             dg.Skocz(WelnonexDataGrid.GdzieSkoczyc.Poczatek)
             Assert.Equal(Math.Min(ile - 1, 0), dg.Pozycja)
             If ile > 0 Then Assert.Same(tb.Rows(0), dg.AktualnyWiersz)
+            If ile > 0 Then
+                ' Posortowana jak kliknięciem nagłówka: na pozycji 0 ostatni wiersz tabeli.
+                CType(CType(dg.BindingContext(dg.DataSource, dg.DataMember), CurrencyManager).List, DataView).Sort = "Id DESC"
+                Assert.Same(tb.Rows(ile - 1), dg.AktualnyWiersz)
+            End If
         Finally
             dg.FindForm.Dispose()
         End Try
