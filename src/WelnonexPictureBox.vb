@@ -88,10 +88,9 @@ Partial Public Class WelnonexPictureBox
     <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> Public Property MaskProportions As Single
         Get
             If Me.DesignMode Then Return Me.mask_proportions
-            ' The getter recomputes the ratio from the current mask and overwrites the stored
-            ' value. On a 400x200 image, a 0.25x0.5 mask gives 0.5*2 = 1.
-            mask_proportions = maska.Width / maska.Height * Image.Width / Image.Height
-            Return mask_proportions
+            ' The getter computes the ratio of the current mask and leaves the stored value. On a
+            ' 400x200 image, a 0.25x0.5 mask gives 0.5*2 = 1.
+            Return maska.Width / maska.Height * Image.Width / Image.Height
         End Get
         Set(ByVal Value As Single)
             If Me.DesignMode Then Exit Property
@@ -187,13 +186,12 @@ Partial Public Class WelnonexPictureBox
         _okno.Width = CInt(_okno.Width * kw)
         _okno.Height = CInt(_okno.Height * kw)
 
-        Dim bmp As New Bitmap(_okno.Width, _okno.Height, PixelFormat.Format32bppArgb)
-        Dim gr As Graphics = Drawing.Graphics.FromImage(bmp)
-        ' Drawing with _malowac_zrodlo False leaves disp_rect and the on-screen handles
-        ' untouched.
-        paint_(gr, New Rectangle(New Point(0, 0), _okno), Stany.PokazMaske, False)
-        ZennoMex.CreateJpgThumbnail(bmp, Rectangle.Empty, Math.Max(_okno.Width, _okno.Height), _kompresja_JPG, _stream)
-        gr.Dispose()
+        Using bmp As New Bitmap(_okno.Width, _okno.Height, PixelFormat.Format32bppArgb), gr As Graphics = Drawing.Graphics.FromImage(bmp)
+            ' Drawing with _malowac_zrodlo False leaves disp_rect and the on-screen handles
+            ' untouched.
+            paint_(gr, New Rectangle(New Point(0, 0), _okno), Stany.PokazMaske, False)
+            ZennoMex.CreateJpgThumbnail(bmp, Rectangle.Empty, Math.Max(_okno.Width, _okno.Height), _kompresja_JPG, _stream)
+        End Using
         _stream.Flush()
 
     End Sub
@@ -240,7 +238,7 @@ Partial Public Class WelnonexPictureBox
                 ' Saving always draws the whole image, even while zoomed.
                 src_r = image_rect()
                 Dim dr As Rectangle = _drect
-                _gr.FillRectangle(New SolidBrush(Color.White), _drect)
+                _gr.FillRectangle(Brushes.White, _drect)
                 mn = Math.Min(CSng(dr.Width / src_r.Width), CSng(dr.Height / src_r.Height))
                 dr.Width = CInt(src_r.Width * mn)
                 dr.Height = CInt(src_r.Height * mn)
@@ -251,10 +249,9 @@ Partial Public Class WelnonexPictureBox
                 _drect = dr
             End If
 
-            If Stan = Stany.Zoom And kat_maski <> 0 Then
-                ' At exactly 90 or 270 the fit uses swapped image width and height. Mod 360
-                ' keeps the sign, so -90 does not match.
-                If kat_wyswietlania_maski = 90 Or kat_wyswietlania_maski = 270 Then
+            If _malowac_zrodlo And Stan = Stany.Zoom And kat_maski <> 0 Then
+                ' At exactly 90 or 270 (or -90, -270) the fit uses swapped image width and height.
+                If Math.Abs(kat_wyswietlania_maski) = 90 Or Math.Abs(kat_wyswietlania_maski) = 270 Then
                     Dim mnx As Single = CSng(Math.Min(Height / Image.Width, Width / Image.Height))
                     _drect.Width = CInt(Image.Height * mnx)
                     _drect.Height = CInt(Image.Width * mnx)
@@ -263,6 +260,7 @@ Partial Public Class WelnonexPictureBox
                 End If
                 Dim b As Bitmap = MaskedImage()
                 _gr.DrawImage(b, _drect, New Rectangle(0, 0, b.Width, b.Height), GraphicsUnit.Pixel)
+                b.Dispose()
             Else
                 _gr.DrawImage(Image, _drect, src_r, GraphicsUnit.Pixel)
             End If
@@ -288,11 +286,17 @@ Partial Public Class WelnonexPictureBox
                     Dim c As Color = Color.SteelBlue
                     Dim br As Brush = New SolidBrush(Color.FromArgb(150, c.R, c.G, c.B))
                     _gr.FillPath(br, hspot_N) : _gr.FillPath(br, hspot_S) : _gr.FillPath(br, hspot_E) : _gr.FillPath(br, hspot_W)
+                    br.Dispose()
                     c = Color.Red
-                    _gr.FillPath(New SolidBrush(Color.FromArgb(150, c.R, c.G, c.B)), hspot_NE)
+                    Using br_ne As New SolidBrush(Color.FromArgb(150, c.R, c.G, c.B))
+                        _gr.FillPath(br_ne, hspot_NE)
+                    End Using
                     c = Color.Yellow
-                    _gr.FillPath(New SolidBrush(Color.FromArgb(150, c.R, c.G, c.B)), hspot_SW)
+                    Using br_sw As New SolidBrush(Color.FromArgb(150, c.R, c.G, c.B))
+                        _gr.FillPath(br_sw, hspot_SW)
+                    End Using
                 End If
+                br1.Dispose() : reg.Dispose() : gpath.Dispose()
 
             End If
         End If
@@ -330,8 +334,8 @@ Partial Public Class WelnonexPictureBox
                 size_state = size_states.no_mask
             Else
                 ' Move is set first so that a handle hit below overrides it, because handles
-                ' overlap the mask edges.
-                If mask_disp_rect.Contains(p) Then size_state = size_states.move
+                ' overlap the mask edges. A press outside the mask and handles changes nothing.
+                If mask_disp_rect.Contains(p) Then size_state = size_states.move Else size_state = size_states.none
                 If path_contains(hspot_NE, p) Then 'usunięcie maski
                     Mask = RectangleF.Empty
                     ' The angle is reset directly rather than through MaskAngle, so only the
@@ -426,7 +430,7 @@ Partial Public Class WelnonexPictureBox
                     If ko.X < r_min Or kn.X < r_min Then
                         dobrze = False
                     Else
-                        MaskAngle += kn.Y - ko.Y
+                        MaskAngle += CSng(Math.IEEERemainder(kn.Y - ko.Y, 360))
                         Me.test_kata_maski()
                         Cursor = kat_to_cursor(135)
                     End If
@@ -582,6 +586,7 @@ Partial Public Class WelnonexPictureBox
         Dim m As New System.Drawing.Drawing2D.Matrix
         m.RotateAt(_angle, New PointF(_centr.X, _centr.Y))
         gpath.Transform(m)
+        m.Dispose()
 
         Return gpath
     End Function
@@ -614,9 +619,9 @@ Partial Public Class WelnonexPictureBox
     End Function
 
     ''' <summary>
-    ''' X is the distance in pixels and Y is an angle in degrees. A point 10 px right of the
-    ''' centre gives (10, 0); a point 10 px below gives (10, -90). Only differences between
-    ''' nearby calls are used.
+    ''' X is the distance in pixels and Y is an angle in degrees, growing clockwise on screen. A
+    ''' point 10 px left of the centre gives (10, 0); 10 px below gives (10, -90), 10 px above
+    ''' (10, 90). Only differences between nearby calls are used.
     ''' </summary>
     Private Function kart_to_bieg(ByVal _rec As Point, ByVal _srodek As Point) As PointF
         'odwrotność Polar Coordinates. Jako X zwraca odległość, jako Y zwraca kąt
@@ -627,8 +632,7 @@ Partial Public Class WelnonexPictureBox
         Dim dx As Double = _srodek.X - _rec.X
         Dim dy As Double = _srodek.Y - _rec.Y
         Dim fi As Double
-        If Math.Abs(dx) < Math.Abs(dy) Then fi = System.Math.Acos(-dx / r) * 180 / Math.PI - 180 _
-        Else fi = System.Math.Asin(dy / r) * 180 / Math.PI
+        fi = System.Math.Atan2(dy, dx) * 180 / Math.PI
         Return New PointF(CSng(r), CSng(fi))
     End Function
 

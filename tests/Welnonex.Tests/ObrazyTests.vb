@@ -73,16 +73,23 @@ Public Class ObrazyTests
             RownaMaska(0.3, 0.3, 0.55, 0.5, pb.Mask)
             pb.Przeciagnij(230, 60, 230, 40) 'uchwyt N - dolna krawędź stoi
             RownaMaska(0.3, 0.2, 0.55, 0.6, pb.Mask)
+            pb.Przeciagnij(20, 180, 20, 170) 'poza maską i uchwytami - bez zmian
+            RownaMaska(0.3, 0.2, 0.55, 0.6, pb.Mask)
             pb.Refresh()
 
-            ' Żółty uchwyt: przeciągnięcie o 10 stopni, dwuklik zaokrągla do 45, prawy klik +45.
-            Dim sw As Point = pb.Punkt(0, 1)
-            Dim mx As New Matrix
-            mx.RotateAt(10, New PointF(230, 100))
-            Dim cel() As Point = {sw}
-            mx.TransformPoints(cel)
-            pb.Przeciagnij(sw.X, sw.Y, cel(0).X, cel(0).Y)
-            Assert.InRange(pb.MaskAngle, 9, 11)
+            ' Żółty uchwyt: przeciągnięcie o 10 stopni (z lewej u dołu i z prawej u góry, przez przekątną),
+            ' dwuklik zaokrągla do 45, prawy klik +45.
+            Dim sw As Point
+            For Each k As Single() In {New Single() {0, 10}, New Single() {170, -10}}
+                pb.MaskAngle = k(0)
+                sw = pb.Punkt(0, 1)
+                Dim mx As New Matrix
+                mx.RotateAt(k(1), New PointF(230, 100))
+                Dim cel() As Point = {sw}
+                mx.TransformPoints(cel)
+                pb.Przeciagnij(sw.X, sw.Y, cel(0).X, cel(0).Y)
+                Assert.InRange(pb.MaskAngle, k(0) + k(1) - 1, k(0) + k(1) + 1)
+            Next
             sw = pb.Punkt(0, 1)
             pb.Wcisnij(sw.X, sw.Y, , 2)
             Assert.Equal(0, pb.MaskAngle)
@@ -151,6 +158,9 @@ Public Class ObrazyTests
                         End If
                     End Using
                 End Using
+                ' Dalej zapis przy powiększeniu z maską obróconą o 90: nadal cały obraz.
+                pb.MaskAngle = 90
+                pb.Stan = WelnonexPictureBox.Stany.Zoom
             Next
         End Using
     End Sub
@@ -180,8 +190,13 @@ Public Class ObrazyTests
             pb.MaskProportions = 2
             RownaMaska(0.25, 0.25, 0.3, 0.3, pb.Mask)
 
+            ' Odczyt proporcji bez maski zostawia proporcje 2 (w pikselach).
+            pb.Mask = RectangleF.Empty
+            Dim odczyt As Single = pb.MaskProportions
+            pb.Mask = New RectangleF(0.2, 0.2, 0.6, 0.3)
+            RownaMaska(0.2, 0.2, 0.6, 0.6, pb.Mask)
+
             ' Kąt zostaje w [-90, 180): dwuklik zaokrągla, prawy klik dodaje 45 modulo 180.
-            pb.Mask = New RectangleF(0.2, 0.2, 0.6, 0.6)
             For Each k As Single() In {New Single() {170, 0}, New Single() {-130, 45}, New Single() {-100, -90}}
                 pb.MaskAngle = k(0)
                 Dim sw As Point = pb.Punkt(0, 1)
