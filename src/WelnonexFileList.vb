@@ -95,6 +95,8 @@ Public Class WelnonexFileList : Inherits System.Windows.Forms.ListView
             Else
                 chData.Width = szer_data
             End If
+            ' A loaded list is read again, so a column switched on gets its values.
+            If sciezka > "" Then laduj_liste(sciezka)
             Me.EndUpdate()
         End Set
     End Property
@@ -146,9 +148,10 @@ Public Class WelnonexFileList : Inherits System.Windows.Forms.ListView
                         Dim kropka As Integer
                         Dim nazwa, rozsz As String
                         ' The mask is split at its last dot. The name part is matched against the
-                        ' whole file name, and the part after the dot against the extension. For
-                        ' example, "a*.txt" matches "abc.txt", and "readme" matches only a file
-                        ' named "readme" with no extension. "*." accepts any extension.
+                        ' file name without its extension (the whole name for a mask without a dot),
+                        ' and the part after the dot against the extension. For example, "a*.txt"
+                        ' matches "abc.txt", and "readme" matches only a file named "readme" with no
+                        ' extension. "*." accepts any extension.
                         kropka = fl.LastIndexOf(".")
                         If kropka = -1 Then
                             nazwa = fl : rozsz = ""
@@ -162,7 +165,7 @@ Public Class WelnonexFileList : Inherits System.Windows.Forms.ListView
                         End If
                         ' Both sides are upper-cased, so matching ignores case whatever the Like
                         ' compare mode is.
-                        If plik.Name.ToUpper Like nazwa.ToUpper And (plik.Extension.ToUpper Like ("." & rozsz.ToUpper) _
+                        If If(kropka = -1, plik.Name, System.IO.Path.GetFileNameWithoutExtension(plik.Name)).ToUpper Like nazwa.ToUpper And (plik.Extension.ToUpper Like ("." & rozsz.ToUpper) _
                            Or rozsz = "") Then
                             zrozumiano = True
                             Exit For

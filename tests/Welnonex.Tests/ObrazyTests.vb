@@ -249,6 +249,7 @@ Public Class ObrazyTests
     <Theory>
     <InlineData("*.txt", "a.txt|b.TXT|readme.txt")>
     <InlineData("readme", "readme")>
+    <InlineData("readme.txt;a.*", "a.txt|readme.txt")>
     <InlineData("a*.txt;readme", "a.txt|readme")>
     <InlineData("*.", "a.txt|abc.doc|b.TXT|readme|readme.txt")>
     <InlineData("", "a.txt|abc.doc|b.TXT|readme|readme.txt")>
