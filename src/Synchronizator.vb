@@ -256,11 +256,11 @@ Public Class Synchronizator
             ' closed by KoniecSynchro.
             If nzS(r("Kto")) > "" Or nzS(r("Komputer")) > "" Or Not (r("PoczSynchro") Is DBNull.Value) Then
                 Dim kiedy As Date
-                If Not OstSynchro(_okres, kiedy) Then Return StanSynchronizacji.Blad
-                ' Age is measured from Wykonano, which PoczSynchro clears. While a started run has
-                ' no Wykonano, kiedy is Date's default value and the state is Przerwana. WTrakcie
-                ' is returned only when Wykonano crosses no more than two day boundaries before
-                ' now.
+                ' Age is measured from PoczSynchro, the start of the run (PoczSynchro clears
+                ' Wykonano). Without it kiedy is Date's default value and the state is Przerwana.
+                ' WTrakcie is returned only when the start crosses no more than two day boundaries
+                ' before now.
+                If Not r("PoczSynchro") Is DBNull.Value Then kiedy = CDate(r("PoczSynchro"))
                 If DateDiff(DateInterval.Day, kiedy, Now) > 2 Then Return Synchronizator.StanSynchronizacji.Przerwana
                 Return StanSynchronizacji.WTrakcie
             End If
@@ -569,6 +569,12 @@ Public Class Synchronizator
                         polecenie &= "bit"
                     Case GetType(System.DateTime).Name
                         polecenie &= "datetime"
+                    Case GetType(Integer).Name
+                        polecenie &= "int"
+                    Case GetType(Double).Name
+                        polecenie &= "float"
+                    Case GetType(Byte()).Name
+                        polecenie &= "image"
                     Case Else
 
                 End Select
@@ -971,10 +977,10 @@ koniec:
                 ' handler are written only if the SQL table has them.
                 Dim ok_ As Boolean = KopiujTabeleFox(_tabela_fox, _tabela_sql, False, 0, False)
                 If _przetw_rek IsNot Nothing Then RemoveHandler PoPobraniuZeZrodla, _przetw_rek
-                ' A failed copy returns before KoniecSynchro, so the lock fields stay set for the
-                ' next StanSynchro.
-                If Not ok_ Then Return False
+                ' The lock is released whether the copy succeeded or not. On failure Wykonano
+                ' stays empty, so the next StanSynchro reports FoxNowszy.
                 If Not KoniecSynchro("", ok_) Then Return False
+                If Not ok_ Then Return False
                 wynik = True
             End Using
         Else
@@ -1251,10 +1257,10 @@ zamknij:
             Return False
         Else
             If Not nalezy_importowac Then Return True
-            ' PoczSynchro clears Wykonano, so the StanSynchro call inside SynchroFOX reports
-            ' Przerwana and the copy runs whatever the day limit.
+            ' The lock written here makes StanSynchro inside SynchroFOX report WTrakcie, so a
+            ' negative day limit forces the copy.
             If Not PoczSynchro("") Then Return False
-            Dim ok As Boolean = SynchroFOX("kontrahe", "Kontrahenci", 0, "Aktualizacja listy kontrahentów", AddressOf przetworz_kontr)
+            Dim ok As Boolean = SynchroFOX("kontrahe", "Kontrahenci", -1, "Aktualizacja listy kontrahentów", AddressOf przetworz_kontr)
             ' Its result is not checked; the function returns the copy result.
             KoniecSynchro("", ok)
             Return ok
@@ -1325,7 +1331,7 @@ zamknij:
         SqlPusty ' tabela sql jest pusta
         WTrakcie ' w tej chwili jest wykonywana synchro
         ''' <summary>
-        ''' Started and not finished, judged from the age of Wykonano.
+        ''' Started and not finished, judged from the age of PoczSynchro.
         ''' </summary>
         Przerwana
         Blad
