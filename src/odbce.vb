@@ -1,5 +1,5 @@
 Friend Module odbce
-    Private Const OdbcDSName As String = "Tabele Visual FoxPro"
+    Private Const OdbcDSName As String = "Visual FoxPro Tables"
 
 
     ''' <summary>
@@ -118,6 +118,9 @@ Friend Module odbce
                     ByVal Authentication As String,
                     ByVal NameLength3 As Short) As OdbcReturn
 
+    Declare Function SQLDisconnect Lib "ODBC32" Alias "SQLDisconnect"  _
+                    (ByVal ConnectionHandle As IntPtr) As OdbcReturn
+
     ''' <summary>
     ''' Sqlstate and MessageText must be preallocated strings the driver writes into; BufferLength
     ''' must not exceed their size.
@@ -127,7 +130,7 @@ Friend Module odbce
                     ByVal Handle As IntPtr,
                     ByVal RecNumber As Short,
                     ByVal Sqlstate As String,
-                    ByRef NativeErrorPtr As Short,
+                    ByRef NativeErrorPtr As Integer,
                     ByVal MessageText As String,
                     ByVal BufferLength As Short,
                     ByRef TextLengthPtr As Short) As OdbcReturn
@@ -158,6 +161,9 @@ Friend Module odbce
                     ' sources.
                     lret = SQLConnect(lhdbc, pom, OdbcShortFlags.SQL_NTS, "", OdbcShortFlags.SQL_NTS, "", OdbcShortFlags.SQL_NTS)
                     If lret = OdbcReturn.SQL_SUCCESS Or lret = OdbcReturn.SQL_SUCCESS_WITH_INFO Then
+                        ' Connected; a connected handle must be disconnected before it is freed.
+                        Connect = True
+                        SQLDisconnect(lhdbc)
                     ElseIf lret = OdbcReturn.SQL_ERROR Then
                         ' Diagnostics are read only for SQL_ERROR.
                         OdbcError(OdbcHandleType.SQL_HANDLE_DBC, lhdbc)
@@ -187,7 +193,7 @@ Friend Module odbce
     Function OdbcError(ByVal htype_ As OdbcHandleType, ByVal h_ As IntPtr) As String
         Dim rec As Short,
             lret As OdbcReturn,
-            ires, i As Short,
+            ires As Integer, i As Short,
             sstate, smsg, str As String
 
         ' Space-filled buffers give the driver memory to write into; the 250 passed below stays
