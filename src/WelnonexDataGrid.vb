@@ -869,8 +869,8 @@ Public Class WelnonexDataGrid
     End Sub
 
     ''' <summary>
-    ''' Every column of every table style not listed in SzerokosciWzgledneKolumn is written with its
-    ''' table mapping name, column mapping name and width.
+    ''' Every column of every table style is written with its table mapping name, column mapping
+    ''' name and width.
     ''' </summary>
     Public Sub ZapiszDoRejestru(ByVal sender As Object, ByVal _reg As TBListaParametrowReg, ByVal _nazwa As String) Implements IZapisywalnyDoRejestru.ZapiszDoRejestru
         Dim l As New Welnonex.DsKontrolki
@@ -882,7 +882,7 @@ Public Class WelnonexDataGrid
 
         For Each ts In TableStyles
             For Each cs In ts.GridColumnStyles
-                If Not szer_kolumn Is Nothing AndAlso Array.Exists(szer_kolumn, Function(sz) sz.Kolumna Is cs) Then
+                If Not szer_kolumn Is Nothing AndAlso Array.IndexOf(szer_kolumn, cs) >= 0 Then
                 Else
                     kol = w.NewKolumnyRow
                     kol.Modul = ts.MappingName
