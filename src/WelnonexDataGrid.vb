@@ -671,9 +671,7 @@ Public Class WelnonexDataGrid
 
         If TypeOf Me.DataSource Is DataView Then
             Return CType(Me.DataSource, DataView)(i).Row
-        ElseIf TypeOf Me.DataSource Is DataTable Then
-            Return CType(bm.Current, DataRowView).Row
-        ElseIf TypeOf Me.DataSource Is DataSet Then
+        ElseIf TypeOf Me.DataSource Is DataTable OrElse TypeOf Me.DataSource Is DataSet Then
             Return CType(bm.Current, DataRowView).Row
         Else
             Return Nothing
