@@ -153,9 +153,7 @@ Public Class MaskiTests
     <Fact>
     Public Sub FiltrPola_MaskaZeStalymiZnakami()
         Dim fp As New FiltrPola With {.NazwaPola = "Kod", .Maska = "99-999"}
-        Using f As New Form
-            f.Controls.Add(fp)
-            f.Show()
+        Using f As Form = Forma(fp)
             ' Wpisywane w siatce okna: stałe znaki wstawiają się same, litery nie wchodzą, znaki globalne tak.
             Okno(fp, Sub(dg)
                          For Each k In {"0|1|12a345", "0|2|12-999", "1|1|3*"}
@@ -176,9 +174,7 @@ Public Class MaskiTests
     <Fact>
     Public Sub FiltrPola_WpisaneIOdRazuOK()
         Dim fp As New FiltrPola With {.NazwaPola = "firma", .NazwaPolaOpis = "Firma"}
-        Using f As New Form
-            f.Controls.Add(fp)
-            f.Show()
+        Using f As Form = Forma(fp)
             ' K wpisane w Do nowego wiersza, bez Tab i Enter fokus przechodzi na OK.
             Okno(fp, Sub(dg)
                          dg.CurrentCell = New DataGridCell(0, 2)
