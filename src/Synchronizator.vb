@@ -631,7 +631,7 @@ koniec:
 
             If Not JestTabelaFox(_tabela_fox, conn_fox) Then komunikat = "Brak tabeli źródłowej FoxPro " & pelna_tabela_fox(_tabela_fox) & "." : ObsluzBlad(obsluga_bledow, komunikat) : Return False
 
-            If Not Monitor.PasekZapalony Then Monitor.ZapalPasek(4)
+            If Not Monitor.PasekZapalony Then Monitor.ZapalPasek(KopiujTabeleFox_LiczbaFaz)
 
             Dim sel As String
             ' FoxSql replaces the whole select, while the COUNT below still reads the whole table.
@@ -680,7 +680,7 @@ koniec:
             Monitor.ZgasPasek()
 
             Dim czas As Long = Environment.TickCount - pomiar
-            ' Each ZwiekszPasek after a phase is one of the four steps lit by ZapalPasek(4). A
+            ' Each ZwiekszPasek after a phase is one of the KopiujTabeleFox_LiczbaFaz steps of the bar. A
             ' False from the monitor ends the copy.
             If Not Monitor.ZwiekszPasek Then Return False
             Try
@@ -1095,7 +1095,7 @@ zamknij:
             Monitor.ZmienTekst("Proszę czekać ...")
             ' rok_ is 0 only when Rok was never set.
             If rok_ = 0 Then Throw New ArgumentNullException("Nie ustawiono roku księgowego w obiekcie Synchronizator.")
-            If Not Monitor.ZapalPasek(4) Then Return False
+            If Not Monitor.ZapalPasek(KopiujTabeleFox_LiczbaFaz) Then Return False
             Welnonex.Stoper.StartPom()
             Dim okr As String = Rok.ToString & _ms.ToString("00")
             Dim s As String = _ms.ToString("00") & "." & Rok.ToString
@@ -1131,7 +1131,7 @@ zamknij:
             Else
                 ' A skipped month still moves four steps, keeping the 48-step bar of
                 ' SynchrObrotyFkDoMs in step.
-                If Not Monitor.ZwiekszPasek(4) Then Return False
+                If Not Monitor.ZwiekszPasek(KopiujTabeleFox_LiczbaFaz) Then Return False
             End If
             Welnonex.Stoper.StopPom()
             wynik = True
