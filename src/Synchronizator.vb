@@ -477,20 +477,20 @@ Public Class Synchronizator
             komunikat = "Brak możliwości otwarcia połączenia z bazą danych " & pelna_tabela_sql("") & "."
             If Not otworz_sql() Then ObsluzBlad(obsluga_bledow, komunikat) : GoTo koniec
 
-            Dim s As String = ""
+            Dim stara_tabela As String = ""
             If WelnonexSql.JestTabela(tabela_sql_, conn_sql) Then
                 If (_gdy_istnieje And GdyIstnieje.Usun) > 0 Then
                     ' The old table is renamed rather than dropped, and removed only after the new
                     ' one is created. If CREATE fails, it stays under the new name.
                     If _gdy_istnieje = GdyIstnieje.UsunIZachowajIndeksy Then
-                        s = tabela_sql_ & NumerUnikalny.ToString
+                        stara_tabela = tabela_sql_ & NumerUnikalny.ToString
                         Dim cmd As New SqlCommand("EXEC sp_rename @stara, @nowa", conn_sql)
                         cmd.Parameters.AddWithValue("@stara", tabela_sql_)
-                        cmd.Parameters.AddWithValue("@nowa", s)
+                        cmd.Parameters.AddWithValue("@nowa", stara_tabela)
                         Try
                             cmd.ExecuteNonQuery()
                         Catch ex As Exception
-                            komunikat = "Brak możliwości zmiany nazwy tabeli z " & tabela_sql_ & " na " & s & "."
+                            komunikat = "Brak możliwości zmiany nazwy tabeli z " & tabela_sql_ & " na " & stara_tabela & "."
                             ObsluzBlad(obsluga_bledow, komunikat)
                             GoTo koniec
                         End Try
@@ -587,7 +587,7 @@ Public Class Synchronizator
                 ObsluzBlad(obsluga_bledow, komunikat)
                 GoTo koniec
             End If
-            If s > "" Then WelnonexSql.UsunTabele(s, conn_sql, obsluga_bledow)
+            If stara_tabela > "" Then WelnonexSql.UsunTabele(stara_tabela, conn_sql, obsluga_bledow)
             wynik = True
         End Using
 
