@@ -779,8 +779,7 @@ koniec:
                 ' Walking backwards keeps the indexes valid while removing.
                 For i = sql_adp.DeleteCommand.Parameters.Count - 1 To 0 Step -1
                     Dim p As SqlParameter = sql_adp.DeleteCommand.Parameters(i)
-                    sel = p.SourceColumn
-                    If sch_tab.Select("ColumnName='" & sel & "'").Length = 0 Then
+                    If sch_tab.Select("ColumnName='" & p.SourceColumn & "'").Length = 0 Then
                         sql_adp.DeleteCommand.Parameters.Remove(p)
                     End If
                 Next
