@@ -510,8 +510,7 @@ Public Class WelnonexListControl
     ''' <returns>Opis pozycji o podanym kluczu.</returns>
     ''' <remarks></remarks>
     Friend Function OpisWgWartosci(ByVal _wartosc As Object) As String
-        Dim v As Object = _wartosc
-        Return Me.zrodlo_wartosci.GetKeyText(v)
+        Return Me.zrodlo_wartosci.GetKeyText(_wartosc)
     End Function
 
     ''' <summary>
@@ -1090,9 +1089,7 @@ Public Class WelnonexListControl
         Public Function GetTextKey(ByVal _text As String) As Object
             ' Hashtable rejects a Nothing key, so callers must not pass Nothing. Text and
             ' WartoscWgOpisu guard against it before calling.
-            Dim r As Object = Me.text_value_table(_text)
-
-            Return r
+            Return Me.text_value_table(_text)
         End Function
 
         Public Function GetItemText(ByVal _item As WelnonexComboBoxItem) As String
@@ -1110,8 +1107,7 @@ Public Class WelnonexListControl
             ' contained.
             If _key Is Nothing Then Return False
 
-            Dim r As Object = Me.key_table(Me.NormalizeValue(_key))
-            Return Not r Is Nothing
+            Return Not Me.key_table(Me.NormalizeValue(_key)) Is Nothing
         End Function
 
         ''' <summary>
