@@ -608,16 +608,16 @@ Public Class WelnonexListControl
                 Exit Sub
             End If
 
-            Dim wp As System.Collections.ICollection
+            Dim wiersze As System.Collections.ICollection
             If Me.zrodlo_listy_filtr = "" Then
-                wp = CType(Me.zrodlo_listy, DataTable).Rows
+                wiersze = CType(Me.zrodlo_listy, DataTable).Rows
             Else
                 ' The filter uses DataTable.Select expression syntax. An empty string means all
                 ' rows.
-                wp = CType(Me.zrodlo_listy, DataTable).Select(Me.zrodlo_listy_filtr)
+                wiersze = CType(Me.zrodlo_listy, DataTable).Select(Me.zrodlo_listy_filtr)
             End If
 
-            For Each d As DataRow In wp
+            For Each d As DataRow In wiersze
                 ' A deleted row stays in Rows until its deletion is accepted; auto refresh runs while
                 ' AcceptChanges commits the rows one by one.
                 If d.RowState = DataRowState.Deleted Then Continue For
@@ -720,12 +720,12 @@ Public Class WelnonexListControl
             ' result. This branch does not check for visible columns.
             Dim tabela_zrodlowa As DataTable = zrodlo_danych.Invoke(FunkcjaZrodlaDanychListy.PozycjeListy)
 
-            For Each wartosc_zrodlowa As DataRow In tabela_zrodlowa.Rows
+            For Each wiersz_zrodlowy As DataRow In tabela_zrodlowa.Rows
                 lista_sk = New ArrayList
 
                 For Each c In Me.Columns
                     If c.ColumnMapping = "" Then Me.EndUpdate() : Throw New System.NullReferenceException("Nie ustalono kolumny źródłowej dla kolumny listy.")
-                    lista_sk.Add(wartosc_zrodlowa.Item(c.ColumnMapping))
+                    lista_sk.Add(wiersz_zrodlowy.Item(c.ColumnMapping))
                 Next
 
                 Me.DodajPozycje(lista_sk)
