@@ -153,13 +153,13 @@ Friend Module odbce
                     ' while connecting.
                     lret = SQLSetConnectAttrInt(lhdbc, OdbcConnAttr.SQL_LOGIN_TIMEOUT, 5, 0)
 
-                    Dim pom As String
-                    pom = FoxConnStr("m:\bazy")
-                    pom = OdbcDSName
+                    Dim zrodlo_danych As String
+                    zrodlo_danych = FoxConnStr("m:\bazy")
+                    zrodlo_danych = OdbcDSName
 
                     ' Empty user name and password; the name is looked up among the ODBC data
                     ' sources.
-                    lret = SQLConnect(lhdbc, pom, OdbcShortFlags.SQL_NTS, "", OdbcShortFlags.SQL_NTS, "", OdbcShortFlags.SQL_NTS)
+                    lret = SQLConnect(lhdbc, zrodlo_danych, OdbcShortFlags.SQL_NTS, "", OdbcShortFlags.SQL_NTS, "", OdbcShortFlags.SQL_NTS)
                     If lret = OdbcReturn.SQL_SUCCESS Or lret = OdbcReturn.SQL_SUCCESS_WITH_INFO Then
                         ' Connected; a connected handle must be disconnected before it is freed.
                         Connect = True
