@@ -647,12 +647,12 @@ Public Class WelnonexComboBox
           Dim cbi As Welnonex.WelnonexComboBoxItem = Me.Lista.Items.GetKeyValue(Me.Value)
           ' One string per column of the selected item. For example, an item with columns 5 and
           ' "Warszawa" gives {"5", "Warszawa"}.
-          Dim mru(cbi.Count - 1) As String
+          Dim linia(cbi.Count - 1) As String
           Dim i As Integer
           For i = 0 To cbi.Count - 1
-            mru(i) = cbi(i).ToString
+            linia(i) = cbi(i).ToString
           Next
-          mre.Linia = mru
+          mre.Linia = linia
         End If
       Catch ex As Exception
         opis = ex.Message
@@ -880,7 +880,7 @@ Public Class WelnonexComboBox
   ''' <remarks></remarks>
   Private Sub WelnonexComboBox_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Validating
     Dim str As String
-    Dim opic As String
+    Dim opis As String
     Select Case styl_tekstu
       Case Styl.Edytowalny
         ' Nic nie trzeba robić :-)
@@ -888,9 +888,9 @@ Public Class WelnonexComboBox
         Me.Value = wartosc_cb
       Case Styl.TylkoListaZModyfikacjaTekstu
         str = Me.Text
-        opic = Lista.OpisWgWartosci(wartosc_cb)
+        opis = Lista.OpisWgWartosci(wartosc_cb)
 
-        If opic <> str Then
+        If opis <> str Then
         End If
     End Select
   End Sub
