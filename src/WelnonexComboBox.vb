@@ -787,7 +787,7 @@ Public Class WelnonexComboBox
   Private Sub focusy()
     ' Nothing happens when no control is found. Otherwise focus passes through this control before
     ' returning to the control found.
-    Dim ctrl As Control = ZnajdzAktywnaKontrolke(CType(fm, Control))
+    Dim ctrl As Control = ZnajdzAktywnaKontrolke(fm)
     If ctrl Is Nothing Then Exit Sub
     Me.Focus()
     ctrl.Focus()
