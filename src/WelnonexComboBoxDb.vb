@@ -46,14 +46,14 @@ Public Class WelnonexComboBoxDb
       ' Only SqlConnection is read. OLE DB, ODBC and any other connection type throw
       ' NotImplementedException.
       If TypeOf cn Is SqlClient.SqlConnection Then
-         Dim sql As New SqlClient.SqlCommand(sql_, CType(cn, SqlClient.SqlConnection))
+         Dim cmd As New SqlClient.SqlCommand(sql_, CType(cn, SqlClient.SqlConnection))
          Dim dr As SqlClient.SqlDataReader = Nothing
          Try
             ' The connection is opened only when Closed or Broken, and it is not closed here.
             If cn.State = ConnectionState.Closed Or _
                cn.State = ConnectionState.Broken Then cn.Open()
 
-            dr = sql.ExecuteReader
+            dr = cmd.ExecuteReader
 
             Dim lista As New ArrayList
 
