@@ -70,7 +70,7 @@ Imports System.ComponentModel
 
   Private WithEvents bind As Binding
 
-  Private fm As System.Type
+  Private typ_formularza As System.Type
 
   Private styl_tekstu As WelnonexComboBox.Styl
 
@@ -214,10 +214,10 @@ Imports System.ComponentModel
 
   <Browsable(False)> Public Property FormKatalog() As System.Type
     Get
-      Return fm
+      Return typ_formularza
     End Get
     Set(ByVal Value As System.Type)
-      fm = Value
+      typ_formularza = Value
     End Set
   End Property
 
@@ -241,7 +241,7 @@ Imports System.ComponentModel
   ''' Renaming a property without renaming its method makes it always serialize.
   ''' </summary>
   Private Function ShouldSerializeFormKatalog() As Boolean
-    Return Not (Me.fm Is Nothing)
+    Return Not (Me.typ_formularza Is Nothing)
   End Function
 
   Private Function ShouldSerializeParametryForm() As Boolean
@@ -312,7 +312,7 @@ Imports System.ComponentModel
   End Sub
 
   Private Sub bt_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bt.Click
-    If Not (fm Is Nothing) Then
+    If Not (typ_formularza Is Nothing) Then
       Dim fc_e As FormClickEventArgs = New FormClickEventArgs
       ' A BeforeFormCreate handler may put a ready form in e.Form. The FormKatalog constructor is
       ' then skipped and ParametryForm is not passed.
@@ -336,7 +336,7 @@ Imports System.ComponentModel
         Next
         ' FormKatalog must have a public constructor matching that argument list exactly, and must
         ' derive from Form, or this call throws.
-        form = CType(Activator.CreateInstance(fm, lista), Form)
+        form = CType(Activator.CreateInstance(typ_formularza, lista), Form)
       Else
         ' Only a handler-supplied form with no owner is tied to this control's form here.
         If form.Owner() Is Nothing Then
