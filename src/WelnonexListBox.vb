@@ -13,26 +13,26 @@ Public Class WelnonexListBox
       _e.DrawBackground()
       ' Index is -1 when there is no item to draw, so only the background is painted.
       If _e.Index < 0 Then Exit Sub
-      Dim tob As Integer = 0
+      Dim x As Integer = 0
       Dim col_idx As Integer = 0
       If _e.Index >= _lista.Count Then Exit Sub
-      Dim roww As WelnonexComboBoxItem = _lista.Item(_e.Index)
+      Dim row As WelnonexComboBoxItem = _lista.Item(_e.Index)
       For Each co As WelnonexColumnHeader In _lista.Columns
          ' ColumnCount includes hidden columns, so a hidden final column means no visible
          ' column is treated as last.
          Dim last As Boolean = (col_idx >= _lista.ColumnCount - 1)
          If co.Width > 0 Then
-            Dim rect As New RectangleF(tob, _e.Bounds.Y, _e.Bounds.Width, _e.Bounds.Height)
+            Dim rect As New RectangleF(x, _e.Bounds.Y, _e.Bounds.Width, _e.Bounds.Height)
             rect.Width = co.Width - 1
             ' With a row width of 300 and earlier columns of 80 and 100, the last column starts
             ' at 180 and gets 120.
-            If last Then rect.Width = _e.Bounds.Width - tob Else rect.Width = co.Width - 1
+            If last Then rect.Width = _e.Bounds.Width - x Else rect.Width = co.Width - 1
             Dim txt As String
             Dim val As Object
             ' A missing or Nothing value becomes empty text, because GetType on Nothing throws.
             ' Dates are shown in short form without the time.
             Try
-               val = roww(col_idx)
+               val = row(col_idx)
                If val.GetType() Is GetType(Date) Then
                   txt = CType(val, Date).ToShortDateString
                Else
@@ -77,9 +77,9 @@ Public Class WelnonexListBox
             End Using
             ' The offset advances by the full column width while the text was drawn 1 px
             ' narrower. This leaves room for the separator line.
-            tob += co.Width
+            x += co.Width
             If Not last Then
-               _e.Graphics.DrawLine(Pens.Black, tob, _e.Bounds.Y, tob, _e.Bounds.Bottom)
+               _e.Graphics.DrawLine(Pens.Black, x, _e.Bounds.Y, x, _e.Bounds.Bottom)
             End If
          End If
          col_idx += 1
