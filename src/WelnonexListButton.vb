@@ -81,10 +81,10 @@ Public Class WelnonexListButton
                 MyBase.OnClick(e)
                 Return
             End If
-            Dim X As System.Drawing.Point
-            X = Me.PointToScreen(New System.Drawing.Point(0, 0))
-            okno.Left = X.X
-            okno.Top = X.Y + Me.Height
+            Dim polozenie As System.Drawing.Point
+            polozenie = Me.PointToScreen(New System.Drawing.Point(0, 0))
+            okno.Left = polozenie.X
+            okno.Top = polozenie.Y + Me.Height
             ' The popup is at least as wide as the button, so a DropDownWith of 0 gives the
             ' button's width.
             okno.Width = drop_down_with
@@ -126,10 +126,10 @@ Public Class WelnonexListButton
             okno.Controls.Add(ListBox)
             ' Owning the popup by the parent form keeps it above that form.
             okno.Owner = frm_gl
-            Dim X As System.Drawing.Point
-            X = Me.PointToScreen(New System.Drawing.Point(0, 0))
-            okno.Left = X.X
-            okno.Top = X.Y + Me.Height
+            Dim polozenie As System.Drawing.Point
+            polozenie = Me.PointToScreen(New System.Drawing.Point(0, 0))
+            okno.Left = polozenie.X
+            okno.Top = polozenie.Y + Me.Height
             okno.Width = 0
             okno.Height = 0
             ' Showing and hiding once at zero size makes the form create its window before the
