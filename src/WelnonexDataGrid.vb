@@ -610,7 +610,7 @@ Public Class WelnonexDataGrid
         ElseIf TypeOf e.ProposedValue Is System.DBNull Or TypeOf i2 Is DBNull Then
             czy_zm = True
         Else
-            czy_zm = Not CType(e.ProposedValue, Object).Equals(i2)
+            czy_zm = Not e.ProposedValue.Equals(i2)
         End If
 
         If czy_zm Then
@@ -653,7 +653,7 @@ Public Class WelnonexDataGrid
     ''' </summary>
     Private Sub g_tabela_RowDeleted(ByVal sender As Object, ByVal e As System.Data.DataRowChangeEventArgs) Handles g_tabela.RowDeleted
         zapisz_zmiany()
-        OnZmianaWartosciWiersza(New ZmianaWierszaEventArgs(bind.Position, CType(e.Row, DataRow)))
+        OnZmianaWartosciWiersza(New ZmianaWierszaEventArgs(bind.Position, e.Row))
         RaiseEvent PoUsunieciuWierszaEvent(Me, New ZmianaWierszaEventArgs(bind.Position, e.Row))
     End Sub
 
@@ -834,7 +834,7 @@ Public Class WelnonexDataGrid
             Dim tstyle As DataGridTableStyle, columnstyle As DataGridColumnStyle, sz As SzerKolumn
             Dim crows() As DataRow, crow As DsKontrolki.KolumnyRow, x As Integer
 
-            crows = CType(ds.Kolumny, DataTable).Select("", "modul")
+            crows = ds.Kolumny.Select("", "modul")
 
             For x = 0 To crows.Length - 1
                 crow = crows(x)
@@ -843,20 +843,20 @@ Public Class WelnonexDataGrid
                 ' A stored width is applied unless the column is listed in
                 ' SzerokosciWzgledneKolumn with a relative width of 0 or less.
                 If szer_kolumn Is Nothing Then
-                    columnstyle.Width = CInt(crow.SzerokoscNz)
+                    columnstyle.Width = crow.SzerokoscNz
                 Else
                     Dim nf As Boolean = False
                     For Each sz In szer_kolumn
                         If sz.Kolumna Is columnstyle Then
                             nf = True
                             If sz.SzerokoscWzgledna > 0 Then
-                                columnstyle.Width = CInt(crow.SzerokoscNz)
+                                columnstyle.Width = crow.SzerokoscNz
                             End If
                             Exit For
                         End If
                     Next
                     If Not nf Then
-                        columnstyle.Width = CInt(crow.SzerokoscNz)
+                        columnstyle.Width = crow.SzerokoscNz
                     End If
                 End If
             Next
