@@ -234,13 +234,13 @@ Public Class WelnonexDataGrid
             End Try
             Return CType(_dg.DataSource, DataSet).Tables(tab_name)
         ElseIf BaseClass(src, GetType(System.Windows.Forms.BindingSource)) Then
-            Dim dg As BindingSource = CType(_dg.DataSource, System.Windows.Forms.BindingSource)
-            If dg.DataSource Is Nothing Or dg.DataMember = "" Then Return Nothing
+            Dim zrodlo As BindingSource = CType(_dg.DataSource, System.Windows.Forms.BindingSource)
+            If zrodlo.DataSource Is Nothing Or zrodlo.DataMember = "" Then Return Nothing
             ' The BindingSource's DataMember may be a table name or a relation name. Tables
             ' are checked first.
-            If BaseClass(dg.DataSource, GetType(DataSet)) Then
-                Dim ds As DataSet = CType(dg.DataSource, DataSet)
-                Dim tab_name As String = dg.DataMember
+            If BaseClass(zrodlo.DataSource, GetType(DataSet)) Then
+                Dim ds As DataSet = CType(zrodlo.DataSource, DataSet)
+                Dim tab_name As String = zrodlo.DataMember
                 If tab_name = "" Then Return Nothing
                 If ds.Tables.IndexOf(tab_name) >= 0 Then
                     Return ds.Tables(tab_name)
@@ -249,13 +249,13 @@ Public Class WelnonexDataGrid
                 Else
                     Return Nothing
                 End If
-            ElseIf BaseClass(dg.DataSource, GetType(BindingSource)) Then
-                Dim bs As BindingSource = CType(dg.DataSource, BindingSource)
+            ElseIf BaseClass(zrodlo.DataSource, GetType(BindingSource)) Then
+                Dim bs As BindingSource = CType(zrodlo.DataSource, BindingSource)
                 If Not BaseClass(bs.DataSource, GetType(DataSet)) Then
                     Throw New NotImplementedException
                 Else
                     Dim ds As DataSet = CType(bs.DataSource, DataSet)
-                    Dim tab_name As String = dg.DataMember
+                    Dim tab_name As String = zrodlo.DataMember
                     If tab_name = "" Then Return Nothing
                     If ds.Tables.IndexOf(tab_name) >= 0 Then
                         Return ds.Tables(tab_name)
@@ -590,7 +590,7 @@ Public Class WelnonexDataGrid
 
         If Not moj_rekord(e.Row) Then Exit Sub
 
-        Dim i2 As Object
+        Dim oryginalna As Object
         Dim czy_zm As Boolean
 
         ' The proposed value is compared with the Original version, not the current one. So
@@ -598,19 +598,19 @@ Public Class WelnonexDataGrid
         ' loaded with something other than 5. With Original = 5, the second change (proposed
         ' 5) counts as no change.
         If e.Row.HasVersion(DataRowVersion.Original) Then
-            i2 = e.Row.Item(e.Column, DataRowVersion.Original)
+            oryginalna = e.Row.Item(e.Column, DataRowVersion.Original)
         Else
-            i2 = System.DBNull.Value
+            oryginalna = System.DBNull.Value
         End If
         ' DBNull on both sides means no change. DBNull on exactly one side always counts as a
         ' change. An added row has no Original version, so its first non-null value is always
         ' a change.
-        If TypeOf e.ProposedValue Is System.DBNull And TypeOf i2 Is DBNull Then
+        If TypeOf e.ProposedValue Is System.DBNull And TypeOf oryginalna Is DBNull Then
             czy_zm = False
-        ElseIf TypeOf e.ProposedValue Is System.DBNull Or TypeOf i2 Is DBNull Then
+        ElseIf TypeOf e.ProposedValue Is System.DBNull Or TypeOf oryginalna Is DBNull Then
             czy_zm = True
         Else
-            czy_zm = Not e.ProposedValue.Equals(i2)
+            czy_zm = Not e.ProposedValue.Equals(oryginalna)
         End If
 
         If czy_zm Then
@@ -845,17 +845,17 @@ Public Class WelnonexDataGrid
                 If szer_kolumn Is Nothing Then
                     columnstyle.Width = crow.SzerokoscNz
                 Else
-                    Dim nf As Boolean = False
+                    Dim znaleziona As Boolean = False
                     For Each sz In szer_kolumn
                         If sz.Kolumna Is columnstyle Then
-                            nf = True
+                            znaleziona = True
                             If sz.SzerokoscWzgledna > 0 Then
                                 columnstyle.Width = crow.SzerokoscNz
                             End If
                             Exit For
                         End If
                     Next
-                    If Not nf Then
+                    If Not znaleziona Then
                         columnstyle.Width = crow.SzerokoscNz
                     End If
                 End If
@@ -871,8 +871,8 @@ Public Class WelnonexDataGrid
     ''' name and width.
     ''' </summary>
     Public Sub ZapiszDoRejestru(ByVal sender As Object, ByVal _reg As TBListaParametrowReg, ByVal _nazwa As String) Implements IZapisywalnyDoRejestru.ZapiszDoRejestru
-        Dim l As New Welnonex.DsKontrolki
-        Dim w As DsKontrolki.KolumnyDataTable = l.Kolumny
+        Dim ds As New Welnonex.DsKontrolki
+        Dim tabela As DsKontrolki.KolumnyDataTable = ds.Kolumny
         Dim ts As DataGridTableStyle
         Dim cs As DataGridColumnStyle
 
@@ -882,21 +882,21 @@ Public Class WelnonexDataGrid
             For Each cs In ts.GridColumnStyles
                 If Not szer_kolumn Is Nothing AndAlso Array.IndexOf(szer_kolumn, cs) >= 0 Then
                 Else
-                    kol = w.NewKolumnyRow
+                    kol = tabela.NewKolumnyRow
                     kol.Modul = ts.MappingName
                     kol.Nazwa = cs.MappingName
                     kol.Szerokosc = cs.Width
-                    w.Rows.Add(kol)
+                    tabela.Rows.Add(kol)
                 End If
             Next
         Next
 
         ' Nothing is written when there are no columns, so an earlier stored value is left in
         ' place.
-        If w.Count > 0 Then
+        If tabela.Count > 0 Then
             Dim sb As New System.Text.StringBuilder
             Dim sw As New IO.StringWriter(sb)
-            l.WriteXml(sw)
+            ds.WriteXml(sw)
             _reg.ZapiszParam(_nazwa + ":Kolumny", sb.ToString)
         End If
     End Sub
