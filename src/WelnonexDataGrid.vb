@@ -158,8 +158,7 @@ Public Class WelnonexDataGrid
         If _dg Is Nothing OrElse _dg.TableStyles.Count = 0 Then
         Else
             ' Always the first table style, whatever the source table is.
-            Dim _ts As DataGridTableStyle = _dg.TableStyles(0)
-            DopasujOstatniaKolumne(_ts)
+            DopasujOstatniaKolumne(_dg.TableStyles(0))
         End If
     End Sub
 
@@ -717,8 +716,7 @@ Public Class WelnonexDataGrid
     ''' The column is looked up by mapping name in the first table style.
     ''' </summary>
     Public Function PozycjaKolumny(ByVal _nk As String) As Integer
-        Dim cs As DataGridColumnStyle = TableStyles(0).GridColumnStyles(_nk)
-        Return PozycjaKolumny(cs)
+        Return PozycjaKolumny(TableStyles(0).GridColumnStyles(_nk))
     End Function
 
 
@@ -726,12 +724,11 @@ Public Class WelnonexDataGrid
 
     Private Sub zapisz_zmiany(Optional ByVal _wiersz As DataRow = Nothing)
         If DesignMode Then Exit Sub
-        Dim da As DataAdapter = g_dt_adapter
         ' GetChanges returns Nothing when the table has no pending changes, so no update runs
         ' in that case.
         If Not g_dt_adapter Is Nothing AndAlso Not g_tabela Is Nothing AndAlso _
             Not g_tabela.GetChanges Is Nothing Then
-            WykonajUpdate(da, g_tabela)
+            WykonajUpdate(g_dt_adapter, g_tabela)
         End If
     End Sub
 
