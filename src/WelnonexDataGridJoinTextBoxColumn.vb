@@ -106,14 +106,14 @@ Public Class WelnonexDataGridJoinTextBoxColumn
                 ' Requires the bound list to be a DataView. Any other list type, a Child relation,
                 ' or a row with no parent row (GetParentRow gives Nothing) throws, and the Catch
                 ' turns that into "".
-                Dim master_drv As System.Data.DataRow = CType(cm.List, DataView)(RowNum).Row
+                Dim master_row As System.Data.DataRow = CType(cm.List, DataView)(RowNum).Row
                 Dim related_row As System.Data.DataRow
 
                 Select Case Me.relation_type
                     Case RelationTypeEnum.Child
                         Throw New NotImplementedException("Tylko relacje Parent.")
                     Case RelationTypeEnum.Parent
-                        related_row = master_drv.GetParentRow(Relation)
+                        related_row = master_row.GetParentRow(Relation)
                     Case Else
                         Throw New NotImplementedException()
                 End Select
