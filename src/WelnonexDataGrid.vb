@@ -158,8 +158,7 @@ Public Class WelnonexDataGrid
         If _dg Is Nothing OrElse _dg.TableStyles.Count = 0 Then
         Else
             ' Always the first table style, whatever the source table is.
-            Dim _ts As DataGridTableStyle = _dg.TableStyles(0)
-            DopasujOstatniaKolumne(_ts)
+            DopasujOstatniaKolumne(_dg.TableStyles(0))
         End If
     End Sub
 
@@ -234,13 +233,13 @@ Public Class WelnonexDataGrid
             End Try
             Return CType(_dg.DataSource, DataSet).Tables(tab_name)
         ElseIf BaseClass(src, GetType(System.Windows.Forms.BindingSource)) Then
-            Dim dg As BindingSource = CType(_dg.DataSource, System.Windows.Forms.BindingSource)
-            If dg.DataSource Is Nothing Or dg.DataMember = "" Then Return Nothing
+            Dim zrodlo As BindingSource = CType(_dg.DataSource, System.Windows.Forms.BindingSource)
+            If zrodlo.DataSource Is Nothing Or zrodlo.DataMember = "" Then Return Nothing
             ' The BindingSource's DataMember may be a table name or a relation name. Tables
             ' are checked first.
-            If BaseClass(dg.DataSource, GetType(DataSet)) Then
-                Dim ds As DataSet = CType(dg.DataSource, DataSet)
-                Dim tab_name As String = dg.DataMember
+            If BaseClass(zrodlo.DataSource, GetType(DataSet)) Then
+                Dim ds As DataSet = CType(zrodlo.DataSource, DataSet)
+                Dim tab_name As String = zrodlo.DataMember
                 If tab_name = "" Then Return Nothing
                 If ds.Tables.IndexOf(tab_name) >= 0 Then
                     Return ds.Tables(tab_name)
@@ -249,13 +248,13 @@ Public Class WelnonexDataGrid
                 Else
                     Return Nothing
                 End If
-            ElseIf BaseClass(dg.DataSource, GetType(BindingSource)) Then
-                Dim bs As BindingSource = CType(dg.DataSource, BindingSource)
+            ElseIf BaseClass(zrodlo.DataSource, GetType(BindingSource)) Then
+                Dim bs As BindingSource = CType(zrodlo.DataSource, BindingSource)
                 If Not BaseClass(bs.DataSource, GetType(DataSet)) Then
                     Throw New NotImplementedException
                 Else
                     Dim ds As DataSet = CType(bs.DataSource, DataSet)
-                    Dim tab_name As String = dg.DataMember
+                    Dim tab_name As String = zrodlo.DataMember
                     If tab_name = "" Then Return Nothing
                     If ds.Tables.IndexOf(tab_name) >= 0 Then
                         Return ds.Tables(tab_name)
@@ -590,7 +589,7 @@ Public Class WelnonexDataGrid
 
         If Not moj_rekord(e.Row) Then Exit Sub
 
-        Dim i2 As Object
+        Dim oryginalna As Object
         Dim czy_zm As Boolean
 
         ' The proposed value is compared with the Original version, not the current one. So
@@ -598,19 +597,19 @@ Public Class WelnonexDataGrid
         ' loaded with something other than 5. With Original = 5, the second change (proposed
         ' 5) counts as no change.
         If e.Row.HasVersion(DataRowVersion.Original) Then
-            i2 = e.Row.Item(e.Column, DataRowVersion.Original)
+            oryginalna = e.Row.Item(e.Column, DataRowVersion.Original)
         Else
-            i2 = System.DBNull.Value
+            oryginalna = System.DBNull.Value
         End If
         ' DBNull on both sides means no change. DBNull on exactly one side always counts as a
         ' change. An added row has no Original version, so its first non-null value is always
         ' a change.
-        If TypeOf e.ProposedValue Is System.DBNull And TypeOf i2 Is DBNull Then
+        If TypeOf e.ProposedValue Is System.DBNull And TypeOf oryginalna Is DBNull Then
             czy_zm = False
-        ElseIf TypeOf e.ProposedValue Is System.DBNull Or TypeOf i2 Is DBNull Then
+        ElseIf TypeOf e.ProposedValue Is System.DBNull Or TypeOf oryginalna Is DBNull Then
             czy_zm = True
         Else
-            czy_zm = Not CType(e.ProposedValue, Object).Equals(i2)
+            czy_zm = Not e.ProposedValue.Equals(oryginalna)
         End If
 
         If czy_zm Then
@@ -653,7 +652,7 @@ Public Class WelnonexDataGrid
     ''' </summary>
     Private Sub g_tabela_RowDeleted(ByVal sender As Object, ByVal e As System.Data.DataRowChangeEventArgs) Handles g_tabela.RowDeleted
         zapisz_zmiany()
-        OnZmianaWartosciWiersza(New ZmianaWierszaEventArgs(bind.Position, CType(e.Row, DataRow)))
+        OnZmianaWartosciWiersza(New ZmianaWierszaEventArgs(bind.Position, e.Row))
         RaiseEvent PoUsunieciuWierszaEvent(Me, New ZmianaWierszaEventArgs(bind.Position, e.Row))
     End Sub
 
@@ -717,8 +716,7 @@ Public Class WelnonexDataGrid
     ''' The column is looked up by mapping name in the first table style.
     ''' </summary>
     Public Function PozycjaKolumny(ByVal _nk As String) As Integer
-        Dim cs As DataGridColumnStyle = TableStyles(0).GridColumnStyles(_nk)
-        Return PozycjaKolumny(cs)
+        Return PozycjaKolumny(TableStyles(0).GridColumnStyles(_nk))
     End Function
 
 
@@ -726,12 +724,11 @@ Public Class WelnonexDataGrid
 
     Private Sub zapisz_zmiany(Optional ByVal _wiersz As DataRow = Nothing)
         If DesignMode Then Exit Sub
-        Dim da As DataAdapter = g_dt_adapter
         ' GetChanges returns Nothing when the table has no pending changes, so no update runs
         ' in that case.
         If Not g_dt_adapter Is Nothing AndAlso Not g_tabela Is Nothing AndAlso _
             Not g_tabela.GetChanges Is Nothing Then
-            WykonajUpdate(da, g_tabela)
+            WykonajUpdate(g_dt_adapter, g_tabela)
         End If
     End Sub
 
@@ -834,7 +831,7 @@ Public Class WelnonexDataGrid
             Dim tstyle As DataGridTableStyle, columnstyle As DataGridColumnStyle, sz As SzerKolumn
             Dim crows() As DataRow, crow As DsKontrolki.KolumnyRow, x As Integer
 
-            crows = CType(ds.Kolumny, DataTable).Select("", "modul")
+            crows = ds.Kolumny.Select("", "modul")
 
             For x = 0 To crows.Length - 1
                 crow = crows(x)
@@ -843,20 +840,20 @@ Public Class WelnonexDataGrid
                 ' A stored width is applied unless the column is listed in
                 ' SzerokosciWzgledneKolumn with a relative width of 0 or less.
                 If szer_kolumn Is Nothing Then
-                    columnstyle.Width = CInt(crow.SzerokoscNz)
+                    columnstyle.Width = crow.SzerokoscNz
                 Else
-                    Dim nf As Boolean = False
+                    Dim znaleziona As Boolean = False
                     For Each sz In szer_kolumn
                         If sz.Kolumna Is columnstyle Then
-                            nf = True
+                            znaleziona = True
                             If sz.SzerokoscWzgledna > 0 Then
-                                columnstyle.Width = CInt(crow.SzerokoscNz)
+                                columnstyle.Width = crow.SzerokoscNz
                             End If
                             Exit For
                         End If
                     Next
-                    If Not nf Then
-                        columnstyle.Width = CInt(crow.SzerokoscNz)
+                    If Not znaleziona Then
+                        columnstyle.Width = crow.SzerokoscNz
                     End If
                 End If
             Next
@@ -871,8 +868,8 @@ Public Class WelnonexDataGrid
     ''' name and width.
     ''' </summary>
     Public Sub ZapiszDoRejestru(ByVal sender As Object, ByVal _reg As TBListaParametrowReg, ByVal _nazwa As String) Implements IZapisywalnyDoRejestru.ZapiszDoRejestru
-        Dim l As New Welnonex.DsKontrolki
-        Dim w As DsKontrolki.KolumnyDataTable = l.Kolumny
+        Dim ds As New Welnonex.DsKontrolki
+        Dim tabela As DsKontrolki.KolumnyDataTable = ds.Kolumny
         Dim ts As DataGridTableStyle
         Dim cs As DataGridColumnStyle
 
@@ -882,21 +879,21 @@ Public Class WelnonexDataGrid
             For Each cs In ts.GridColumnStyles
                 If Not szer_kolumn Is Nothing AndAlso Array.IndexOf(szer_kolumn, cs) >= 0 Then
                 Else
-                    kol = w.NewKolumnyRow
+                    kol = tabela.NewKolumnyRow
                     kol.Modul = ts.MappingName
                     kol.Nazwa = cs.MappingName
                     kol.Szerokosc = cs.Width
-                    w.Rows.Add(kol)
+                    tabela.Rows.Add(kol)
                 End If
             Next
         Next
 
         ' Nothing is written when there are no columns, so an earlier stored value is left in
         ' place.
-        If w.Count > 0 Then
+        If tabela.Count > 0 Then
             Dim sb As New System.Text.StringBuilder
             Dim sw As New IO.StringWriter(sb)
-            l.WriteXml(sw)
+            ds.WriteXml(sw)
             _reg.ZapiszParam(_nazwa + ":Kolumny", sb.ToString)
         End If
     End Sub
