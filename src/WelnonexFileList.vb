@@ -176,21 +176,20 @@ Public Class WelnonexFileList : Inherits System.Windows.Forms.ListView
                 End If
                 If zrozumiano Then
                     Dim plik_lvi As New ListViewItem(plik_wl)
-                    ' The values 2, 4 and 8 are the Opis, Rozmiar and DataModyfikacji bits. An
-                    ' empty subitem is still added when a bit is off, to keep the columns aligned.
-                    If (Me.co_pokazac And 2) > 0 Then
+                    ' An empty subitem is still added when a bit is off, to keep the columns aligned.
+                    If (Me.co_pokazac And CoPokazacEnum.Opis) > 0 Then
                         plik_lvi.SubItems.Add(znajdz_opis(plik_wl))
                     Else
                         plik_lvi.SubItems.Add("")
                     End If
-                    If (Me.co_pokazac And 4) > 0 Then
+                    If (Me.co_pokazac And CoPokazacEnum.Rozmiar) > 0 Then
                         ' The size is divided by 1000, not 1024. For example, 1536 bytes shows as
                         ' "1.536 kb" with the current culture's decimal separator.
                         plik_lvi.SubItems.Add((plik.Length / 1000).ToString("G") & " kb")
                     Else
                         plik_lvi.SubItems.Add("")
                     End If
-                    If (Me.co_pokazac And 8) > 0 Then
+                    If (Me.co_pokazac And CoPokazacEnum.DataModyfikacji) > 0 Then
                         plik_lvi.SubItems.Add(plik.LastWriteTime.ToShortDateString)
                     Else
                         plik_lvi.SubItems.Add("")
