@@ -140,7 +140,7 @@ Public Class WelnonexFileList : Inherits System.Windows.Forms.ListView
             Return False
         End Try
         While plik_wl > ""
-            Dim zrozumiano As Boolean = False
+            Dim pasuje As Boolean = False
             Dim plik As FileInfo = New FileInfo(DodajPalke(_sciezka) & plik_wl)
             If (plik.Attributes And FileAttributes.Directory) = 0 Then
                 If col_filtr.Count > 0 Then
@@ -167,14 +167,14 @@ Public Class WelnonexFileList : Inherits System.Windows.Forms.ListView
                         ' compare mode is.
                         If If(kropka = -1, plik.Name, System.IO.Path.GetFileNameWithoutExtension(plik.Name)).ToUpper Like nazwa.ToUpper And (plik.Extension.ToUpper Like ("." & rozsz.ToUpper) _
                            Or rozsz = "") Then
-                            zrozumiano = True
+                            pasuje = True
                             Exit For
                         End If
                     Next
                 Else
-                    zrozumiano = True
+                    pasuje = True
                 End If
-                If zrozumiano Then
+                If pasuje Then
                     Dim plik_lvi As New ListViewItem(plik_wl)
                     ' An empty subitem is still added when a bit is off, to keep the columns aligned.
                     If (Me.co_pokazac And CoPokazacEnum.Opis) > 0 Then
