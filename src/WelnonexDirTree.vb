@@ -174,17 +174,17 @@ EndSet:
     Private Function znajdz_sciezke(ByVal _sciezka As String) As System.Windows.Forms.TreeNode
         Dim p_tree As String = _sciezka
         Dim tablica_folderow() As String = p_tree.Split(System.IO.Path.DirectorySeparatorChar)
-        Dim tym As Object = Me
+        Dim wezel As Object = Me
         For Each tfld As String In tablica_folderow
-            tym = znajdz_folder(tym, tfld)
-            If tym Is Nothing Then
+            wezel = znajdz_folder(wezel, tfld)
+            If wezel Is Nothing Then
                 Uwaga("B³êdna " & ChrW(&H9C) & "cie¿ka ^+" & _sciezka & "^-.")
                 Return Nothing
             End If
         Next
-        If TypeOf tym Is TreeNode Then
-            Me.SelectedNode = CType(tym, TreeNode)
-            Return CType(tym, TreeNode)
+        If TypeOf wezel Is TreeNode Then
+            Me.SelectedNode = CType(wezel, TreeNode)
+            Return CType(wezel, TreeNode)
         End If
         Return Nothing
     End Function
@@ -202,7 +202,7 @@ EndSet:
 
     Private Function znajdz_folder(ByVal _node As Object, ByVal _fld As String) As TreeNode
         Dim znaleziony As TreeNode = Nothing
-        Dim co_znaleziono As Boolean = False
+        Dim czy_znaleziono As Boolean = False
         Dim nn As TreeNodeCollection
         If TypeOf _node Is TreeView Then
             nn = CType(_node, TreeView).Nodes
@@ -215,11 +215,11 @@ EndSet:
         For Each znaleziony In nn
             ' Matching ignores case, so "windows" finds "Windows".
             If znaleziony.Text.ToUpper = _fld.ToUpper Then
-                co_znaleziono = True
+                czy_znaleziono = True
                 Exit For
             End If
         Next
-        If co_znaleziono Then Return znaleziony
+        If czy_znaleziono Then Return znaleziony
         Return Nothing
     End Function
 
@@ -229,15 +229,15 @@ EndSet:
             ' retried on later expands.
             _n.Nodes.Clear()
         End If
-        Dim tym As String
+        Dim sciezka As String
         Dim nazwa As String
         Dim nowy_wezel As TreeNode
         Dim folder As System.IO.FileInfo
-        tym = DodajPalke(_n.FullPath)
+        sciezka = DodajPalke(_n.FullPath)
         Try
             ' Dir with the directory attribute also returns plain files, so the attributes are
             ' checked again below.
-            nazwa = Dir(tym & "*.*", FileAttribute.Directory)
+            nazwa = Dir(sciezka & "*.*", FileAttribute.Directory)
         Catch ex As Exception
             Uwaga("B³êdna " & ChrW(&H9C) & "cie¿ka lub nie istniej¹cy dysk: ^+" & _n.FullPath & "^-.")
             Return False
@@ -245,7 +245,7 @@ EndSet:
         ' Dir() continues the same enumeration, so no other Dir call may run while this loop is
         ' going.
         While nazwa > ""
-            folder = New System.IO.FileInfo(tym & nazwa)
+            folder = New System.IO.FileInfo(sciezka & nazwa)
             ' Keeps entries that are directories and are neither hidden nor system.
             If (folder.Attributes And FileAttributes.Directory) > 0 And (Not folder.Attributes And FileAttributes.Hidden) > 0 And (Not folder.Attributes And FileAttributes.System) > 0 Then
                 nowy_wezel = nowy_node(nazwa)
