@@ -115,14 +115,12 @@ EndSet:
     End Sub
     Public Sub LadujDyski()
         If DesignMode Then Return
-        Dim drives() As String
         ' The Scripting runtime is created through COM only to read each drive's type.
         Dim fso As Scripting.FileSystemObject = CType(CreateObject("Scripting.FileSystemObject"), Scripting.FileSystemObject)
         Dim nowy_fld As TreeNode
         Me.ikony = New Zasoby
         Me.ImageList = Me.ikony.DyskiPliki16
-        drives = System.IO.Directory.GetLogicalDrives
-        For Each dr As String In drives
+        For Each dr As String In System.IO.Directory.GetLogicalDrives
             ' GetLogicalDrives returns text such as "C:\". Trimming it to "C:" lets FullPath build
             ' "C:\Windows" with the tree's separator.
             dr = dr.Substring(0, 2)
@@ -172,8 +170,7 @@ EndSet:
     ''' "System32". A trailing separator yields an empty last segment, which matches no loaded node.
     ''' </summary>
     Private Function znajdz_sciezke(ByVal _sciezka As String) As System.Windows.Forms.TreeNode
-        Dim p_tree As String = _sciezka
-        Dim tablica_folderow() As String = p_tree.Split(System.IO.Path.DirectorySeparatorChar)
+        Dim tablica_folderow() As String = _sciezka.Split(System.IO.Path.DirectorySeparatorChar)
         Dim wezel As Object = Me
         For Each tfld As String In tablica_folderow
             wezel = znajdz_folder(wezel, tfld)
@@ -231,7 +228,6 @@ EndSet:
         End If
         Dim sciezka As String
         Dim nazwa As String
-        Dim nowy_wezel As TreeNode
         Dim folder As System.IO.FileInfo
         sciezka = DodajPalke(_n.FullPath)
         Try
@@ -248,8 +244,7 @@ EndSet:
             folder = New System.IO.FileInfo(sciezka & nazwa)
             ' Keeps entries that are directories and are neither hidden nor system.
             If (folder.Attributes And FileAttributes.Directory) > 0 And (Not folder.Attributes And FileAttributes.Hidden) > 0 And (Not folder.Attributes And FileAttributes.System) > 0 Then
-                nowy_wezel = nowy_node(nazwa)
-                _n.Nodes.Add(nowy_wezel)
+                _n.Nodes.Add(nowy_node(nazwa))
             End If
             nazwa = Dir()
         End While
