@@ -318,7 +318,7 @@ Partial Public Class WelnonexPictureBox
                     ' 67 becomes 45.
                     Dim a As Integer = CInt(Math.Round(kat_maski / 45))
                     MaskAngle = a * 45
-                    test_kata_maski()
+                    normalizuj_kat_maski()
                 ElseIf (Stan = Stany.Kadrowanie Or Stan = Stany.PokazMaske) And mask_disp_rect.Contains(p) Then 'Zbliżenie
                     poprz_stan = Stan
                     Stan = Stany.Zoom
@@ -375,7 +375,7 @@ Partial Public Class WelnonexPictureBox
                     ' Right-click on the rotate handle steps through 0, 45, 90 and 135; 135
                     ' wraps to 0.
                     MaskAngle = (kat_maski + 45) Mod 180
-                    test_kata_maski()
+                    normalizuj_kat_maski()
                 End If
             End If
         End If
@@ -431,7 +431,7 @@ Partial Public Class WelnonexPictureBox
                         dobrze = False
                     Else
                         MaskAngle += CSng(Math.IEEERemainder(kn.Y - ko.Y, 360))
-                        Me.test_kata_maski()
+                        Me.normalizuj_kat_maski()
                         Cursor = kat_to_cursor(135)
                     End If
             End Select
@@ -454,7 +454,7 @@ Partial Public Class WelnonexPictureBox
     ''' <summary>
     ''' Keeps the angle in [-90, 180) with a single step: 200 becomes 20 and -100 becomes 80.
     ''' </summary>
-    Private Sub test_kata_maski()
+    Private Sub normalizuj_kat_maski()
         If kat_maski >= 180 Then
             MaskAngle -= 180
         ElseIf kat_maski < -90 Then
@@ -598,7 +598,7 @@ Partial Public Class WelnonexPictureBox
     End Function
 
     Private Function kat_to_cursor(ByVal _kat As Single) As Cursor
-        ' Adding 180 keeps k positive for the mask angles allowed by test_kata_maski. With
+        ' Adding 180 keeps k positive for the mask angles allowed by normalizuj_kat_maski. With
         ' mask angle 30 and _kat 0, k is 150, which rounds to 135 and gives SizeNWSE.
         Dim k As Single = _kat - kat_maski + 180
         If k < 0 Then k += 180
