@@ -498,7 +498,7 @@ Partial Public Class WelnonexPictureBox
         ' Before the first paint disp_rect is empty, so the same letterbox fit as paint_ is
         ' computed here. An Image is required at this point.
         If disp_rect.IsEmpty Then
-            Dim _min As Double = Math.Min(CDbl(Me.Width / Image.Width), CDbl(Me.Height / Image.Height))
+            Dim _min As Double = Math.Min(Me.Width / Image.Width, Me.Height / Image.Height)
             disp_rect.Width = CInt(Image.Width * _min)
             disp_rect.Height = CInt(Image.Height * _min)
             disp_rect.X = CInt((Me.Width - disp_rect.Width) / 2)
