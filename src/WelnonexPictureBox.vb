@@ -197,8 +197,7 @@ Partial Public Class WelnonexPictureBox
     End Sub
 
     Public Sub SaveMaskedImage(ByVal _stream As Stream, ByVal _kompresja_JPG As Single)
-        Dim bmp As Bitmap = MaskedImage()
-        ZennoMex.CreateJpgThumbnail(bmp, Rectangle.Empty, 0, _kompresja_JPG, _stream)
+        ZennoMex.CreateJpgThumbnail(MaskedImage(), Rectangle.Empty, 0, _kompresja_JPG, _stream)
     End Sub
 
 #End Region
@@ -316,8 +315,7 @@ Partial Public Class WelnonexPictureBox
                 If path_contains(hspot_SW, p) Then 'obracanie
                     ' Double-click on the rotate handle snaps to the nearest multiple of 45;
                     ' 67 becomes 45.
-                    Dim a As Integer = CInt(Math.Round(kat_maski / 45))
-                    MaskAngle = a * 45
+                    MaskAngle = CInt(Math.Round(kat_maski / 45)) * 45
                     normalizuj_kat_maski()
                 ElseIf (Stan = Stany.Kadrowanie Or Stan = Stany.PokazMaske) And mask_disp_rect.Contains(p) Then 'Zbliżenie
                     poprz_stan = Stan
@@ -564,8 +562,7 @@ Partial Public Class WelnonexPictureBox
     End Function
 
     Private Function rotate_rectangle(ByVal _r As Rectangle, ByVal _angle As Single, ByVal _rect_centr As Rectangle) As GraphicsPath
-        Dim x As RectangleF = New RectangleF(CSng(_r.X), CSng(_r.Y), CSng(_r.Width), CSng(_r.Height))
-        Return Me.rotate_rectangle(x, _angle, New PointF(CSng(_rect_centr.X + _rect_centr.Width / 2), CSng(_rect_centr.Y + _rect_centr.Height / 2)))
+        Return Me.rotate_rectangle(New RectangleF(CSng(_r.X), CSng(_r.Y), CSng(_r.Width), CSng(_r.Height)), _angle, New PointF(CSng(_rect_centr.X + _rect_centr.Width / 2), CSng(_rect_centr.Y + _rect_centr.Height / 2)))
     End Function
 
     Private Function rotate_rectangle(ByVal _r As RectangleF, ByVal _angle As Single, ByVal _rect_centr As RectangleF) As GraphicsPath
