@@ -140,7 +140,7 @@ Public Class WelnonexFileList : Inherits System.Windows.Forms.ListView
             Return False
         End Try
         While plik_wl > ""
-            Dim zrozumiano As Boolean = False
+            Dim pasuje As Boolean = False
             Dim plik As FileInfo = New FileInfo(DodajPalke(_sciezka) & plik_wl)
             If (plik.Attributes And FileAttributes.Directory) = 0 Then
                 If col_filtr.Count > 0 Then
@@ -167,30 +167,29 @@ Public Class WelnonexFileList : Inherits System.Windows.Forms.ListView
                         ' compare mode is.
                         If If(kropka = -1, plik.Name, System.IO.Path.GetFileNameWithoutExtension(plik.Name)).ToUpper Like nazwa.ToUpper And (plik.Extension.ToUpper Like ("." & rozsz.ToUpper) _
                            Or rozsz = "") Then
-                            zrozumiano = True
+                            pasuje = True
                             Exit For
                         End If
                     Next
                 Else
-                    zrozumiano = True
+                    pasuje = True
                 End If
-                If zrozumiano Then
+                If pasuje Then
                     Dim plik_lvi As New ListViewItem(plik_wl)
-                    ' The values 2, 4 and 8 are the Opis, Rozmiar and DataModyfikacji bits. An
-                    ' empty subitem is still added when a bit is off, to keep the columns aligned.
-                    If (Me.co_pokazac And 2) > 0 Then
+                    ' An empty subitem is still added when a bit is off, to keep the columns aligned.
+                    If (Me.co_pokazac And CoPokazacEnum.Opis) > 0 Then
                         plik_lvi.SubItems.Add(znajdz_opis(plik_wl))
                     Else
                         plik_lvi.SubItems.Add("")
                     End If
-                    If (Me.co_pokazac And 4) > 0 Then
+                    If (Me.co_pokazac And CoPokazacEnum.Rozmiar) > 0 Then
                         ' The size is divided by 1000, not 1024. For example, 1536 bytes shows as
                         ' "1.536 kb" with the current culture's decimal separator.
                         plik_lvi.SubItems.Add((plik.Length / 1000).ToString("G") & " kb")
                     Else
                         plik_lvi.SubItems.Add("")
                     End If
-                    If (Me.co_pokazac And 8) > 0 Then
+                    If (Me.co_pokazac And CoPokazacEnum.DataModyfikacji) > 0 Then
                         plik_lvi.SubItems.Add(plik.LastWriteTime.ToShortDateString)
                     Else
                         plik_lvi.SubItems.Add("")

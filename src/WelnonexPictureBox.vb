@@ -197,8 +197,7 @@ Partial Public Class WelnonexPictureBox
     End Sub
 
     Public Sub SaveMaskedImage(ByVal _stream As Stream, ByVal _kompresja_JPG As Single)
-        Dim bmp As Bitmap = MaskedImage()
-        ZennoMex.CreateJpgThumbnail(bmp, Rectangle.Empty, 0, _kompresja_JPG, _stream)
+        ZennoMex.CreateJpgThumbnail(MaskedImage(), Rectangle.Empty, 0, _kompresja_JPG, _stream)
     End Sub
 
 #End Region
@@ -316,9 +315,8 @@ Partial Public Class WelnonexPictureBox
                 If path_contains(hspot_SW, p) Then 'obracanie
                     ' Double-click on the rotate handle snaps to the nearest multiple of 45;
                     ' 67 becomes 45.
-                    Dim a As Integer = CInt(Math.Round(kat_maski / 45))
-                    MaskAngle = a * 45
-                    test_kata_maski()
+                    MaskAngle = CInt(Math.Round(kat_maski / 45)) * 45
+                    normalizuj_kat_maski()
                 ElseIf (Stan = Stany.Kadrowanie Or Stan = Stany.PokazMaske) And mask_disp_rect.Contains(p) Then 'Zbliżenie
                     poprz_stan = Stan
                     Stan = Stany.Zoom
@@ -375,7 +373,7 @@ Partial Public Class WelnonexPictureBox
                     ' Right-click on the rotate handle steps through 0, 45, 90 and 135; 135
                     ' wraps to 0.
                     MaskAngle = (kat_maski + 45) Mod 180
-                    test_kata_maski()
+                    normalizuj_kat_maski()
                 End If
             End If
         End If
@@ -431,7 +429,7 @@ Partial Public Class WelnonexPictureBox
                         dobrze = False
                     Else
                         MaskAngle += CSng(Math.IEEERemainder(kn.Y - ko.Y, 360))
-                        Me.test_kata_maski()
+                        Me.normalizuj_kat_maski()
                         Cursor = kat_to_cursor(135)
                     End If
             End Select
@@ -454,7 +452,7 @@ Partial Public Class WelnonexPictureBox
     ''' <summary>
     ''' Keeps the angle in [-90, 180) with a single step: 200 becomes 20 and -100 becomes 80.
     ''' </summary>
-    Private Sub test_kata_maski()
+    Private Sub normalizuj_kat_maski()
         If kat_maski >= 180 Then
             MaskAngle -= 180
         ElseIf kat_maski < -90 Then
@@ -498,7 +496,7 @@ Partial Public Class WelnonexPictureBox
         ' Before the first paint disp_rect is empty, so the same letterbox fit as paint_ is
         ' computed here. An Image is required at this point.
         If disp_rect.IsEmpty Then
-            Dim _min As Double = Math.Min(CDbl(Me.Width / Image.Width), CDbl(Me.Height / Image.Height))
+            Dim _min As Double = Math.Min(Me.Width / Image.Width, Me.Height / Image.Height)
             disp_rect.Width = CInt(Image.Width * _min)
             disp_rect.Height = CInt(Image.Height * _min)
             disp_rect.X = CInt((Me.Width - disp_rect.Width) / 2)
@@ -564,8 +562,7 @@ Partial Public Class WelnonexPictureBox
     End Function
 
     Private Function rotate_rectangle(ByVal _r As Rectangle, ByVal _angle As Single, ByVal _rect_centr As Rectangle) As GraphicsPath
-        Dim x As RectangleF = New RectangleF(CSng(_r.X), CSng(_r.Y), CSng(_r.Width), CSng(_r.Height))
-        Return Me.rotate_rectangle(x, _angle, New PointF(CSng(_rect_centr.X + _rect_centr.Width / 2), CSng(_rect_centr.Y + _rect_centr.Height / 2)))
+        Return Me.rotate_rectangle(New RectangleF(CSng(_r.X), CSng(_r.Y), CSng(_r.Width), CSng(_r.Height)), _angle, New PointF(CSng(_rect_centr.X + _rect_centr.Width / 2), CSng(_rect_centr.Y + _rect_centr.Height / 2)))
     End Function
 
     Private Function rotate_rectangle(ByVal _r As RectangleF, ByVal _angle As Single, ByVal _rect_centr As RectangleF) As GraphicsPath
@@ -598,7 +595,7 @@ Partial Public Class WelnonexPictureBox
     End Function
 
     Private Function kat_to_cursor(ByVal _kat As Single) As Cursor
-        ' Adding 180 keeps k positive for the mask angles allowed by test_kata_maski. With
+        ' Adding 180 keeps k positive for the mask angles allowed by normalizuj_kat_maski. With
         ' mask angle 30 and _kat 0, k is 150, which rounds to 135 and gives SizeNWSE.
         Dim k As Single = _kat - kat_maski + 180
         If k < 0 Then k += 180
