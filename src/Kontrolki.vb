@@ -79,7 +79,7 @@ Public Module Kontrolki
 			Next opis_kol
 			' Each fixed column costs its width plus one pixel of gap.
 			If Not znalazlem Then _
-			  szer += CInt(ZennoMex.GetPropertyValue(kolumna_1, "Width", CType(2, ObslugaBledu))) + odstep
+			  szer += CInt(ZennoMex.GetPropertyValue(kolumna_1, "Width", ObslugaBledu.Brak_reakcji)) + odstep
 		Next kolumna_1
 		' From here szer holds the free width. For example, 500 wide, a 17 pixel scroll bar
 		' and one fixed 100 pixel column give 500 - 118 - 1 = 381.
@@ -140,7 +140,7 @@ Public Module Kontrolki
 						  opis_kol.SzerokoscWzgledna /= przel
 						'Dopasowanie szerokoœci kolumny o ustalonej szerokoœci wzglêdnej
 						Utility.UtilityReflections.SetPropertyValue(opis_kol.Kolumna, "Width", _
-						  CInt(opis_kol.SzerokoscWzgledna * szer / 100.0F), CType(2, ObslugaBledu))
+						  CInt(opis_kol.SzerokoscWzgledna * szer / 100.0F), ObslugaBledu.Brak_reakcji)
 				End Select
 			Next opis_kol
 
@@ -153,9 +153,9 @@ Public Module Kontrolki
 				For Each kolumna_1 In _kolekcja
 					If kolumna_1 Is kolumna_za Then _
 					  Continue For
-					szer += CInt(ZennoMex.GetPropertyValue(kolumna_1, "Width", CType(2, ObslugaBledu))) + odstep
+					szer += CInt(ZennoMex.GetPropertyValue(kolumna_1, "Width", ObslugaBledu.Brak_reakcji)) + odstep
 				Next kolumna_1
-				Utility.UtilityReflections.SetPropertyValue(kolumna_za, "Width", CInt(_szerokosc - szer - 1), CType(2, ObslugaBledu))
+				Utility.UtilityReflections.SetPropertyValue(kolumna_za, "Width", CInt(_szerokosc - szer - 1), ObslugaBledu.Brak_reakcji)
 			End If
 
 		Else
@@ -163,7 +163,7 @@ Public Module Kontrolki
 			For Each opis_kol In _opis
 				' With no free width, every described column is set to zero, negative ones
 				' included.
-				Utility.UtilityReflections.SetPropertyValue(opis_kol.Kolumna, "Width", 0, CType(2, ObslugaBledu))
+				Utility.UtilityReflections.SetPropertyValue(opis_kol.Kolumna, "Width", 0, ObslugaBledu.Brak_reakcji)
 			Next opis_kol
 		End If
 
