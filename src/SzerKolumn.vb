@@ -52,7 +52,7 @@ Public Class SzerKolumn
 	Public Overrides Function ToString() As String
 		' Yields header text, a colon and the relative width, for example "Name: 25".
 		Return CType( _
-		  ZennoMex.GetPropertyValue(Me.Kolumna, "Text", CType(2, ObslugaBledu)), String) + _
+		  ZennoMex.GetPropertyValue(Me.Kolumna, "Text", ObslugaBledu.Brak_reakcji), String) + _
 		  ": " + Me.SzerokoscWzgledna.ToString()
 	End Function
 End Class
