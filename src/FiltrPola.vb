@@ -134,14 +134,14 @@ Public Class FiltrPola
             Dim wod, wdo As New WelnonexTextBox
             Dim nzw As String
             Dim w As DataRow
-            Dim rownosc, ro_n As Char
+            Dim nierowne, wielokropek As Char
             ' Unicode ≠, shown for an excluded single value or range.
-            rownosc = ChrW(8800)
+            nierowne = ChrW(8800)
             ' Unicode horizontal ellipsis, placed between the two bounds of a range.
-            ro_n = ChrW(8230)
+            wielokropek = ChrW(8230)
             ' Unicode ≤ and ≥, used for an included range open on one side.
-            Dim t_rownosci As Char = ChrW(8804)
-            Dim t_rownosci_n As Char = ChrW(8805)
+            Dim mniejsze_rowne As Char = ChrW(8804)
+            Dim wieksze_rowne As Char = ChrW(8805)
 
             If tb Is Nothing Then Return ""
             If tb.Rows.Count = 0 Then Return ""
@@ -168,30 +168,30 @@ Public Class FiltrPola
                         If wod.Formatowanie.SaZnakiGlobalne = True Or wod.Text = wdo.Text Then
                             '' = Firma
                             If CBool(w("wylacz")) Then
-                                OpisFiltru = OpisFiltru & rownosc & " " & wod.TextZnakiGlobalneZMaska
+                                OpisFiltru = OpisFiltru & nierowne & " " & wod.TextZnakiGlobalneZMaska
                             Else
                                 OpisFiltru = OpisFiltru & "= " & wod.TextZnakiGlobalneZMaska
                             End If
                         ElseIf Not wod.IsEmpty() And Not wdo.IsEmpty() Then
                             '' od wartości = E* do wartości = K*
                             If CBool(w("wylacz")) Then
-                                OpisFiltru = OpisFiltru & rownosc
+                                OpisFiltru = OpisFiltru & nierowne
                             Else
                                 OpisFiltru = OpisFiltru & "= "
                             End If
-                            OpisFiltru = OpisFiltru & " [" & wod.TextZnakiGlobalneZMaska & " " & ro_n & " " & wdo.TextZnakiGlobalneZMaska & "]"
+                            OpisFiltru = OpisFiltru & " [" & wod.TextZnakiGlobalneZMaska & " " & wielokropek & " " & wdo.TextZnakiGlobalneZMaska & "]"
                         ElseIf wod.IsEmpty() Then
                             If CBool(w("wylacz")) Then
                                 OpisFiltru = OpisFiltru & "> "
                             Else
-                                OpisFiltru = OpisFiltru & t_rownosci & " "
+                                OpisFiltru = OpisFiltru & mniejsze_rowne & " "
                             End If
                             OpisFiltru = OpisFiltru & wdo.TextZnakiGlobalneZMaska
                         ElseIf wdo.IsEmpty() Then
                             If CBool(w("wylacz")) Then
                                 OpisFiltru = OpisFiltru & "< "
                             Else
-                                OpisFiltru = OpisFiltru & t_rownosci_n & " "
+                                OpisFiltru = OpisFiltru & wieksze_rowne & " "
                             End If
                             OpisFiltru = OpisFiltru & wod.TextZnakiGlobalneZMaska
                         End If
