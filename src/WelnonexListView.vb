@@ -58,7 +58,7 @@ Public Class WelnonexListView : Inherits ListView : Implements IZapisywalnyDoRej
     Implements IZapisywalnyDoRejestru.CzytajZRejestru
         Dim ds As New DsKontrolki
         Dim linia As String
-        Dim mypos As Integer
+        Dim indeks As Integer
         linia = _reg.PobParam(_nazwa & ":Kolumny")
         Dim sr As IO.StringReader = New IO.StringReader(linia)
         If linia > "" Then
@@ -66,17 +66,17 @@ Public Class WelnonexListView : Inherits ListView : Implements IZapisywalnyDoRej
                 Try
                     .ReadXml(sr)
                     For Each nkol As DsKontrolki.KolumnyRow In .Kolumny.Rows
-                        mypos = nkol.IndexNZ
+                        indeks = nkol.IndexNZ
                         ' A saved layout may list more columns than this view now has.
-                        If mypos >= 0 And mypos < Me.Columns.Count Then
-                            Dim col As ColumnHeader = Me.Columns(mypos)
+                        If indeks >= 0 And indeks < Me.Columns.Count Then
+                            Dim col As ColumnHeader = Me.Columns(indeks)
                             If col.Text = nkol.NazwaNZ Then
                                 Dim mozna_zmieniac As Boolean = True
                                 If TypeOf col Is WelnonexColumnHeader Then
                                     mozna_zmieniac = CType(col, WelnonexColumnHeader).AutomatycznaSzerokosc = AutomatycznaSzerokoscEnum.WgUzytkownika
                                 End If
                                 If mozna_zmieniac Then
-                                    col.Width = CInt(nkol.SzerokoscNz)
+                                    col.Width = nkol.SzerokoscNz
                                 End If
                             End If
                         End If
@@ -99,11 +99,11 @@ Public Class WelnonexListView : Inherits ListView : Implements IZapisywalnyDoRej
         With ds
             Dim DataTableKolumny As DsKontrolki.KolumnyDataTable = .Kolumny
             For Each col As ColumnHeader In Me.Columns
-                Dim wartosc_moze As Boolean = True
+                Dim mozna_zapisac As Boolean = True
                 If TypeOf col Is WelnonexColumnHeader Then
-                    wartosc_moze = CType(col, WelnonexColumnHeader).AutomatycznaSzerokosc = AutomatycznaSzerokoscEnum.WgUzytkownika
+                    mozna_zapisac = CType(col, WelnonexColumnHeader).AutomatycznaSzerokosc = AutomatycznaSzerokoscEnum.WgUzytkownika
                 End If
-                If wartosc_moze Then
+                If mozna_zapisac Then
                     Dim newkol As DsKontrolki.KolumnyRow = DataTableKolumny.NewKolumnyRow
                     ' The index and the text are stored together, so a moved or renamed column
                     ' does not receive another column's width.
