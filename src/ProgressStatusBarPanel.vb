@@ -271,18 +271,18 @@ Public Class ProgressStatusBarPanel
 
     'Fall back to the status bar's colors if still empty
     If panel_back_color.IsEmpty Then
-      panel_back_color = CType(Parent, StatusBar).BackColor
+      panel_back_color = Parent.BackColor
     End If
     If panel_fore_color.IsEmpty Then
-      panel_fore_color = CType(Parent, StatusBar).ForeColor
+      panel_fore_color = Parent.ForeColor
     End If
 
     'We are ready to draw, find the width of the rectangle of the foreground region
-    Dim temp_value As Double = Math.Max(Math.Min(value_, max_), min_) - min_
+    Dim filled_part As Double = Math.Max(Math.Min(value_, max_), min_) - min_
 
     ' Worked example: with Bounds 200 wide, Min 0, Max 50 and Value 20, 200*20/50 = 80 pixels are
     ' filled. The max_ <= min_ check above keeps the divisor positive.
-    Dim width As Integer = CInt(sbdevent.Bounds.Width * temp_value / (max_ - min_))
+    Dim width As Integer = CInt(sbdevent.Bounds.Width * filled_part / (max_ - min_))
 
     'fill progress
     Using b As New SolidBrush(panel_fore_color)
