@@ -171,9 +171,8 @@ Public Class WelnonexTabControl
                 ' outline overlaps its neighbours.
                 For i As Integer = Me.TabPages.Count - 1 To 0 Step -1
                     If i <> Me.SelectedIndex Then
-                        Dim strona As TabPage = Me.TabPages.Item(i)
-                        If strona_widoczna(strona) Then
-                            new_paint(g, i)
+                        If strona_widoczna(Me.TabPages.Item(i)) Then
+                            paint_tab(g, i)
                         Else
                             ' Hidden pages are still in TabPages, at the end, so their tabs are
                             ' painted over with the strip colour.
@@ -182,7 +181,7 @@ Public Class WelnonexTabControl
                     End If
                 Next
                 Dim index As Integer = MyBase.SelectedIndex
-                If index >= 0 Then new_paint(g, index)
+                If index >= 0 Then paint_tab(g, index)
             End Using
         End If
     End Sub
@@ -190,7 +189,7 @@ Public Class WelnonexTabControl
     ''' <summary>
     ''' Paints one tab: erases the standard tab, draws the outline and then the text and image.
     ''' </summary>
-    Private Sub new_paint(ByVal _g As Graphics, ByVal _index As Integer)
+    Private Sub paint_tab(ByVal _g As Graphics, ByVal _index As Integer)
         Dim st As TabPage = Me.TabPages.Item(_index)
         Dim text As String = st.Text
         Dim pic As Image = Nothing
