@@ -72,7 +72,7 @@ Public Class KomunikatyTests
         Assert.Equal("Błąd zapisu|zła wartość", Pokazane(Sub() ObsluzBlad(ObslugaBledu.Standard, "Błąd zapisu", ex), Sub(f) f.Close()))
         Assert.Equal("zła wartość", Pokazane(Sub() ObsluzBlad(ObslugaBledu.Standard, "", ex), Sub(f) f.Close()))
         Assert.Null(Pokazane(Sub() ObsluzBlad(ObslugaBledu.Cicha, "x", ex), Sub(f) f.Close()))
-        Assert.Null(Pokazane(Sub() ObsluzBlad(CType(2, ObslugaBledu), "x", ex), Sub(f) f.Close()))
+        Assert.Null(Pokazane(Sub() ObsluzBlad(ObslugaBledu.Brak_reakcji, "x", ex), Sub(f) f.Close()))
         Assert.Same(ex, Assert.Throws(Of InvalidOperationException)(Sub() ObsluzBlad(ObslugaBledu.PrzekazWyjatek, "x", ex)))
         Assert.Equal("Brak tabeli", Assert.ThrowsAny(Of Exception)(Sub() ObsluzBlad(ObslugaBledu.PrzekazWyjatek, "Brak tabeli")).Message)
     End Sub
