@@ -23,7 +23,7 @@ Friend Module odbce
         SQL_HANDLE_DESC = 4
     End Enum
 
-    Enum OdbcEnvAtrr As Short
+    Enum OdbcEnvAttr As Short
         SQL_ATTR_ODBC_VERSION = 200
         SQL_ATTR_CONNECTION_POOLING = 201
         SQL_ATTR_CP_MATCH = 202
@@ -145,7 +145,7 @@ Friend Module odbce
         ' allocated from it.
         lret = SQLAllocHandle(OdbcHandleType.SQL_HANDLE_ENV, IntPtr.Zero, lenv)
         If lret = OdbcReturn.SQL_SUCCESS Or lret = OdbcReturn.SQL_SUCCESS_WITH_INFO Then
-            lret = SQLSetEnvAttrInt(lenv, odbce.OdbcEnvAtrr.SQL_ATTR_ODBC_VERSION, OdbcEnvAtrr.SQL_OV_ODBC3, 0)
+            lret = SQLSetEnvAttrInt(lenv, odbce.OdbcEnvAttr.SQL_ATTR_ODBC_VERSION, OdbcEnvAttr.SQL_OV_ODBC3, 0)
             If lret = OdbcReturn.SQL_SUCCESS Or lret = OdbcReturn.SQL_SUCCESS_WITH_INFO Then
                 lret = SQLAllocHandle(OdbcHandleType.SQL_HANDLE_DBC, lenv, lhdbc)
                 If lret = OdbcReturn.SQL_SUCCESS Or lret = OdbcReturn.SQL_SUCCESS_WITH_INFO Then
