@@ -7,7 +7,7 @@ Imports System.Reflection
 Public Module ZennoMex
 
     ''' <summary>
-    ''' Sposób reakcji na błąd. Wartości zapisywane liczbowo (CType(2, ObslugaBledu)) - nie zmieniać.
+    ''' Sposób reakcji na błąd. Wartości zapisywane liczbowo - nie zmieniać.
     ''' </summary>
     Public Enum ObslugaBledu
         ''' <summary>Pokazuje komunikat.</summary>
