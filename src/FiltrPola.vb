@@ -300,7 +300,7 @@ Public Class FiltrPola
 
         dg = New WelnonexDataGrid
         dg.Location = New Point(10, 10)
-        ' Leaves 10 pixels on each side and 60 pixels at the bottom for the button row.
+        ' Leaves 10 pixels on each side and 50 pixels at the bottom for the button row.
         dg.Size = New Size(f.ClientSize.Width - 20, f.ClientSize.Height - 30 - 30)
         dg.Anchor = System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right
         dg.CaptionVisible = False
