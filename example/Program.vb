@@ -29,10 +29,10 @@ Public Class OknoPrzykladu
         postep.Value = 7
 
         Dim zakladki As New WelnonexTabControl With {.Dock = DockStyle.Fill}
-        Dim strLista As New TabPage("Listy")
-        Dim strSiatka As New TabPage("Siatka")
-        Dim strObraz As New TabPage("Obraz")
-        zakladki.TabPages.AddRange(New TabPage() {strLista, strSiatka, strObraz})
+        Dim stronaListy As New TabPage("Listy")
+        Dim stronaSiatki As New TabPage("Siatka")
+        Dim stronaObrazu As New TabPage("Obraz")
+        zakladki.TabPages.AddRange(New TabPage() {stronaListy, stronaSiatki, stronaObrazu})
 
         ' Listy nad tabelą firm: wartością jest Id, widać nazwę.
         Dim combo As New WelnonexComboBox With {.Location = New Point(10, 10), .Width = 240}
@@ -45,7 +45,7 @@ Public Class OknoPrzykladu
         lista.ZrodloListy = firmy
         Dim pole As New TextBox With {.Location = New Point(400, 10), .Width = 200}
         Dim filtr As New FiltrPola With {.Location = New Point(610, 10), .Naglowek = "Firma", .NazwaPola = "Nazwa", .PoleTextBox = pole}
-        strLista.Controls.AddRange(New Control() {combo, lista, pole, filtr})
+        stronaListy.Controls.AddRange(New Control() {combo, lista, pole, filtr})
 
         ' Siatka zleceń: firma wybierana z listy, uwagi w dużym polu tekstowym.
         Dim siatka As New WelnonexDataGrid With {.Dock = DockStyle.Fill}
@@ -58,10 +58,10 @@ Public Class OknoPrzykladu
         styl.GridColumnStyles.AddRange(New DataGridColumnStyle() {kolNumer, kolFirma, kolUwagi})
         siatka.TableStyles.Add(styl)
         siatka.DataSource = zlecenia
-        strSiatka.Controls.Add(siatka)
+        stronaSiatki.Controls.Add(siatka)
 
         Dim obraz As New WelnonexPictureBox With {.Dock = DockStyle.Fill, .Image = Rysunek()}
-        strObraz.Controls.Add(obraz)
+        stronaObrazu.Controls.Add(obraz)
 
         Controls.Add(zakladki)
         Controls.Add(pasek)
