@@ -386,6 +386,15 @@ Public Class FiltrPola
     End Sub
 
     ''' <summary>
+    ''' Gdy siatka porzuci pusty nowy wiersz (Escape albo wyjście z siatki), pod Mono zostaje w komórce z polem
+    ''' wyboru wiersza 0, którego nie ma; Escape i powrót do siatki zaczynają tam edycję, którą wyjście lub
+    ''' kliknięcie by zapisało - jest ona porzucana, jak w f_Load.
+    ''' </summary>
+    Private Sub dg_LeaveMouseDown(ByVal sender As Object, ByVal e As System.EventArgs) Handles dg.Leave, dg.MouseDown
+        If dg.Pozycja < 0 Then dg.EndEdit(dgc_wylacz, 0, True)
+    End Sub
+
+    ''' <summary>
     ''' Runs however the dialog closed, so the tooltip, icon and linked text box always match the
     ''' rows now in tb.
     ''' </summary>

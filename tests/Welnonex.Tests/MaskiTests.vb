@@ -99,6 +99,19 @@ Public Class MaskiTests
             f.Show()
             Dim bt As Button = fp.Controls.OfType(Of Button).Single
             Dim tp As ToolTip = CType(GetType(FiltrPola).GetField("_tpInfo", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(fp), ToolTip)
+            ' Esc w pustym oknie porzuca nowy wiersz; wyjście z siatki, kliknięcie w Od po powrocie i Wyczyść
+            ' zamykają potem okno bez filtru.
+            Okno(fp, Sub(dg)
+                         Dim od As Control = CType(dg.TableStyles(0).GridColumnStyles(1), WelnonexDataGridTextBoxColumn).TextBox
+                         od.PreProcessMessage(Message.Create(od.Handle, &H100, New IntPtr(Keys.Escape), IntPtr.Zero))
+                         Dim czysc As Button = dg.FindForm.Controls.OfType(Of Button).Single(Function(b) b.Text = "&Wyczyść")
+                         czysc.Focus()
+                         dg.Focus()
+                         Dim r As Rectangle = dg.GetCellBounds(0, 1)
+                         GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dg, New Object() {Message.Create(dg.Handle, &H201, New IntPtr(1), New IntPtr((r.Y + 2) << 16 Or (r.X + 2)))})
+                         czysc.Focus()
+                     End Sub, "&Wyczyść")
+            Assert.Equal("", fp.FiltrSql & fp.OpisFiltru)
             ' Test pokazuje opis i filtr w dwóch komunikatach; drugi zegar je odczytuje i zamyka.
             Dim komunikaty As New List(Of String)
             Okno(fp, Sub(dg)
