@@ -7,6 +7,7 @@ Public Class FiltrPola
 
     Private WithEvents f As Form
     Private WithEvents dg As WelnonexDataGrid
+    Private WithEvents bind As CurrencyManager
     Dim dgc_wod, dgc_wdo As WelnonexDataGridTextBoxColumn
     Dim dgc_wylacz As DataGridBoolColumn
     Dim dbt As DataGridTableStyle
@@ -363,6 +364,7 @@ Public Class FiltrPola
         End With
         dg.DataSource = ds
         dg.DataMember = "dane"
+        bind = dg.BindingContext(ds, "dane")
         ' Escape triggers Wyczyść, which clears every row.
         f.CancelButton = bt_czysc
         f.ResumeLayout()
@@ -386,9 +388,18 @@ Public Class FiltrPola
     End Sub
 
     ''' <summary>
-    ''' Gdy siatka porzuci pusty nowy wiersz (Escape albo wyjście z siatki), pod Mono zostaje w komórce z polem
-    ''' wyboru wiersza 0, którego nie ma; Escape i powrót do siatki zaczynają tam edycję, którą wyjście lub
-    ''' kliknięcie by zapisało - jest ona porzucana, jak w f_Load.
+    ''' Gdy Escape porzuci pusty nowy wiersz, pod Mono siatka nie ma żadnego wiersza, a jej bieżąca komórka zostaje
+    ''' w wierszu 0 z fokusem w edytorze - siatka wraca wtedy na nowy wiersz, jak w f_Load. Przy wyjściu z siatki
+    ''' aktywna jest już inna kontrolka okna i siatka zostaje bez wiersza (zob. dg_LeaveMouseDown).
+    ''' </summary>
+    Private Sub bind_ListChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ListChangedEventArgs) Handles bind.ListChanged
+        If bind.Count = 0 AndAlso dg.Contains(f.ActiveControl) Then f_Load(f, e)
+    End Sub
+
+    ''' <summary>
+    ''' Gdy wyjście z siatki porzuci pusty nowy wiersz, pod Mono zostaje w komórce z polem wyboru wiersza 0,
+    ''' którego nie ma; powrót do siatki zaczyna tam edycję, którą wyjście lub kliknięcie by zapisało - jest ona
+    ''' porzucana, jak w f_Load.
     ''' </summary>
     Private Sub dg_LeaveMouseDown(ByVal sender As Object, ByVal e As System.EventArgs) Handles dg.Leave, dg.MouseDown
         If dg.Pozycja < 0 Then dg.EndEdit(dgc_wylacz, 0, True)

@@ -141,6 +141,14 @@ Public Class MaskiTests
             Assert.Equal(1, ile)
             Assert.True(fp.IsEmpty)
             Assert.True(pole.Enabled)
+            ' Esc w pustym oknie, potem litera wpisana w Od i OK: filtr tej litery, jak bez Esc.
+            Okno(fp, Sub(dg)
+                         Dim od As Control = CType(dg.TableStyles(0).GridColumnStyles(1), WelnonexDataGridTextBoxColumn).TextBox
+                         od.PreProcessMessage(Message.Create(od.Handle, &H100, New IntPtr(Keys.Escape), IntPtr.Zero))
+                         Pisz(od, "K")
+                         dg.FindForm.Controls.OfType(Of Button).Single(Function(b) b.Text = "&OK").Focus()
+                     End Sub, "&OK")
+            Assert.Equal("Kappa,O'Brien", Przechodza(fp.FiltrSql))
         End Using
     End Sub
 
